@@ -1,0 +1,206 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using Tasks.Base;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using DAL;
+using DAL.Models;
+
+namespace GarveTix.Tasks
+{
+    public class ProcessNewDataIntoESRI : TaskBase
+    {
+
+        private readonly string integrationServer = ConfigurationManager.AppSettings["IntegrationServer"];
+        private readonly string username = ConfigurationManager.AppSettings["Username"];
+        private readonly string password = ConfigurationManager.AppSettings["Password"];
+        private readonly string company = ConfigurationManager.AppSettings["Company"];
+        private readonly string featClass = ConfigurationManager.AppSettings["FeatClass"];
+
+        private readonly string intergrationDatabase = ConfigurationManager.AppSettings["IntergrationDatabase"];
+        private readonly string exportFolder = ConfigurationManager.AppSettings["ESRIExportFolder"];
+
+
+
+        /// <summary>
+        /// Setup the task.
+        /// </summary>
+        public ProcessNewDataIntoESRI(Trigger trigger, FileInfo logFile)
+            : base("Process New Data Into ESRI", "Performs the processing of new data.", trigger, logFile)
+        {
+            Log.Info("Performs the processing of new data.");
+            Log.Debug(string.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));
+        }
+
+
+
+        public void WriteHeaders(string fileName, JToken assets)
+        {
+            string header = "";
+
+            foreach (JProperty prop in assets.Children<JProperty>())
+            {
+                if (prop.Name == "json")
+                {
+                    var customData = (JObject)JsonConvert.DeserializeObject(prop.Value.ToString());
+
+                    foreach (var item in customData)
+                    {
+                        header = header + item.Key + ",";
+                    }
+
+                }
+                else
+                {
+                    header = header + prop.Name + ",";
+                }
+            }
+
+            header = header.TrimEnd(',') + "\r\n";
+
+            File.AppendAllText(fileName, header);
+        }
+
+
+        /// <summary>
+        /// Performs the processing of new data.
+        /// </summary>
+
+
+        public override void Execute()
+        {
+            Log.Info("started the processing of new data.");
+            Stopwatch stopWatch = new Stopwatch();
+            stopWatch.Start();
+
+            try
+
+            {
+
+                try
+                {
+
+                    DateTime LastImported = new DateTime();
+
+                    Directory.CreateDirectory(exportFolder);
+
+                    if (File.Exists(exportFolder + "ESRILastImported.txt"))
+                    {
+                        LastImported = DateTime.Parse(File.ReadAllText(exportFolder + "ESRILastImported.txt"));
+                    }
+                    else
+                    {
+                        File.AppendAllText(exportFolder + "ESRILastImported.txt", LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                    }
+
+
+                    string apiCall = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}",
+                        username,
+                        password,
+                        company,
+                        featClass,
+                        LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")
+                        );
+
+                    var apiAddress = this.integrationServer + apiCall;
+
+                    Log.Info("Attempting to connect to: " + this.integrationServer + "/api/getdata");
+
+                    var request = WebRequest.Create(apiAddress);
+                    request.Method = "POST";
+
+                    request.ContentLength = 0;
+                    var response = request.GetResponse();
+
+                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                    {
+                        var line = sr.ReadToEnd();
+                        if (line != "")
+                        {
+
+                            JObject jsonResult = (JObject)JsonConvert.DeserializeObject(line);
+                            var jsonData = jsonResult["jsonData"].ToString();
+
+                            if (jsonData != "")
+                            {
+
+                                Directory.CreateDirectory(exportFolder);
+
+                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+
+
+                                foreach (var asset in geoJsonObject)
+                                {
+                                    Log.Info("Processing foid " + asset["foid"] + " into JFL");
+
+
+                                    String uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
+                                    var fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueFileGUID + ".jfl"; ;
+
+                                    Dictionary<string, object> dict = new Dictionary<string, object>();
+
+
+                                    string jsonExtras = "";
+                                    var customData = (JObject)JsonConvert.DeserializeObject(asset["json"].ToString());
+
+                                    foreach (var item in customData)
+                                    {
+                                        jsonExtras = jsonExtras + item.Key.ToString() + ":\"" + item.Value.ToString() + "\",";
+                                    }
+
+                                    var jsonLine = "";
+
+                                    jsonLine = (string.Format("{{_CLASS:\"{0}\",_FOID:\"{1}\",_GEOM:\"{2}\",{3}}}", asset["featclass"]
+                                                   , asset["foid"]
+                                                  , asset["geom"]
+                                                  , jsonExtras.TrimEnd(',')
+                                                ));
+
+                                    if (asset == geoJsonObject.Last())
+                                        File.AppendAllText(fileName, jsonLine);
+                                    else
+                                        File.AppendAllText(fileName, jsonLine + ",\r\n");
+
+
+
+
+                                    String geodatabase = ConfigurationManager.AppSettings["ESRIMXD"];
+                                    DateTime maxModified = (DateTime)geoJsonObject.LastOrDefault()["modified"];
+
+                                    File.WriteAllText(exportFolder + "ESRILastImported.txt", maxModified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+
+                                }
+                            }
+                        }
+
+                    }
+
+
+                }
+                catch (Exception ex)
+                {
+                    Exception myException = ex;
+                    Log.Error("Error " + ex);
+                }
+
+
+
+            }
+            finally
+
+            {
+                stopWatch.Stop();
+                TimeSpan s = stopWatch.Elapsed;
+                Log.Info("Completed the process in " + stopWatch.Elapsed.ToString());
+            }
+
+            Log.Info("Finished the processing of new data.");
+        }
+    }
+}

@@ -1,0 +1,162 @@
+using welsaRio;
+using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Text;
+using Tasks.Base;
+
+namespace GarveTix.Tasks
+{
+    public class ProcessNewDataIntoSqlLite : global::Tasks.Base.TaskBase
+    {
+        #region Variables
+        private readonly string integrationServer = System.Configuration.ConfigurationManager.AppSettings["IntegrationServer"];
+        private readonly string username = System.Configuration.ConfigurationManager.AppSettings["Username"];
+        private readonly string password = System.Configuration.ConfigurationManager.AppSettings["Password"];
+        private readonly string company = System.Configuration.ConfigurationManager.AppSettings["Company"];
+        private readonly string featClass = System.Configuration.ConfigurationManager.AppSettings["FeatClass"];
+        private readonly string intergrationDatabase = System.Configuration.ConfigurationManager.AppSettings["IntergrationDatabase"];
+        private readonly string exportFolder = System.Configuration.ConfigurationManager.AppSettings["ESRIExportFolder"];
+        #endregion
+
+        public ProcessNewDataIntoSqlLite(Trigger trigger, FileInfo logFile) :
+            base("Process New Data Into SQL Lite", "Performs the processing of new data.", trigger, logFile)
+        {
+            this.Log.Info("Performs the processing of new data.");            
+
+            this.Log.Debug($"Parameter 'trigger' is '{trigger}'");
+        }
+
+        public void WriteHeaders(string fileName, JToken assets)
+        {
+            string headers = "";
+            foreach (JProperty property in assets.Children<JProperty>())
+            {
+                if (property.Name == "json")
+                {
+                    JObject o = (JObject)JsonConvert.DeserializeObject(property.Value.ToString());
+                    foreach (KeyValuePair<string, JToken> jpair in o)
+                    {
+                        headers = headers + jpair.Key + ",";
+                    }
+                    continue;
+                }
+
+                headers = headers + property.Name + ",";
+            }
+            headers = headers.TrimEnd(',') + "\r\n";
+
+            File.AppendAllText(fileName, headers);
+        }
+
+        public override void Execute()
+        {            
+            this.Log.Info("started the processing of new data.");
+
+            Stopwatch stopwatch = new Stopwatch();
+            stopwatch.Start();            
+
+            try
+            {
+                DateTime startDate = new DateTime();
+
+                Directory.CreateDirectory(exportFolder);
+
+                if (File.Exists(exportFolder + "SqlLiteLastImported.txt"))
+                    startDate = DateTime.Parse(File.ReadAllText(exportFolder + "SqlLiteLastImported.txt"));
+                else
+                    File.AppendAllText(exportFolder + "SqlLiteLastImported.txt", startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+
+                string params1 = $"/api/getdata?username={username}&password={password}&company={company}&featclass={featClass}&startdate={startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
+                string fullURL = integrationServer + params1;
+
+                Log.Info("Attempting to connect to: " + integrationServer + "/api/getdata");
+
+                WebRequest request = System.Net.WebRequest.Create(fullURL);
+
+                request.Method = "POST";
+                request.ContentLength = 0;
+
+                WebResponse response = request.GetResponse();
+
+                using (StreamReader readStream = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                {
+
+                    string readStreamAsString = readStream.ReadToEnd();
+
+                    if (readStreamAsString != "")
+                    {
+                        JObject o = (JObject)JsonConvert.DeserializeObject(readStreamAsString);
+                        string jsonData = o["jsonData"].ToString();
+
+                        if (jsonData != "")
+                        {
+                            Directory.CreateDirectory(exportFolder);
+
+                            JArray a = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+
+                            foreach (JToken asset in a)
+                            {
+                                Log.Info("Processing foid " + asset["foid"]?.ToString() + " into JFL");
+                                string guid = Guid.NewGuid().ToString().Substring(1, 6).ToString();
+                                string newJFLFile = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".jfl";
+
+                                //Create our dictionary items
+                                Dictionary<string, object> items = new Dictionary<string, object>();
+                                string sItems = "";
+
+                                JObject json = (JObject)JsonConvert.DeserializeObject(asset["json"].ToString());
+                                foreach (KeyValuePair<string, JToken> jpair in json)
+                                {
+                                    sItems = sItems + jpair.Key + ":\"" + jpair.Value + "\",";
+                                }
+
+                                string newAsset = "";
+
+                                newAsset = "{{" +
+                                            "_CLASS:\"{0}\"," +
+                                            "_FOID:\"{1}\"," +
+                                            "_GEOM:\"{2}\"," +
+                                            "{3}" +
+                                            "}}";
+
+                                newAsset = String.Format(newAsset, asset["featclass"], asset["foid"], asset["geom"], sItems.TrimEnd(','));
+
+                                if (asset == a.Last())
+                                    File.AppendAllText(newJFLFile, newAsset);
+                                else
+                                    File.AppendAllText(newJFLFile, newAsset + ",\r\n");
+
+                                DesktopExternalDataSource c = new DesktopExternalDataSource();
+                                c.LoadExternalDBFromJFL(intergrationDatabase, newJFLFile);
+
+                                //We now need to update our 'Service' file with the date from the records
+                                DateTime dtModified = a.LastOrDefault()["modified"].Value<DateTime>();
+
+                                File.WriteAllText(exportFolder + "SqlLiteLastImported.txt", dtModified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            }
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                this.Log.Error("Error " + ex);
+            }
+            finally
+            {
+                stopwatch.Stop();
+
+                this.Log.Info("Completed the process in " + stopwatch.Elapsed.ToString());
+            }
+
+            this.Log.Info("Finished the processing of new data.");
+        }
+    }
+}
