@@ -521,9 +521,9 @@ Public Class JFLtoGRP
             Dim patterns() As String = Directory.GetFiles(sFolder)
             For Each s1 As String In patterns
 
-                s1 = s1.ToUpper()
+                Dim sUpper As String = s1.ToUpper()
 
-                If (fltyp = 1 And s1.Contains("A.PMM")) Or (fltyp = 2 And s1.Contains("L.PMM")) Or (fltyp = 3 And s1.Contains("T.PMM")) Then
+                If (fltyp = 1 And sUpper.Contains("A.PMM")) Or (fltyp = 2 And sUpper.Contains("L.PMM")) Or (fltyp = 3 And sUpper.Contains("T.PMM")) Then
 
                     Dim fin1 As FileStream = New FileStream(s1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Dim br1 As BinaryReader = New BinaryReader(fin1)
