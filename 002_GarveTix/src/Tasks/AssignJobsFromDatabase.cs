@@ -38,7 +38,7 @@ namespace GarveTix.Tasks
 
             f.Company = company;
             f.File = file;
-            f.Host = "https://portal.example/tracker/uploadfile";            
+            f.Host = ConfigSettings.GetSetting("PortalServer", "https://portal.example") + "/tracker/uploadfile";            
 
             return await f.SendFile();
         }

@@ -205,7 +205,7 @@ namespace GarveTix.Tasks
 
                                                 drf.Company = company;
 
-                                                drf.Source = $"https://files.example/store/{this.company}/{item.Value}";
+                                                drf.Source = $"{ConfigSettings.GetSetting("FileStoreServer", "https://files.example")}/store/{this.company}/{item.Value}";
                                                 drf.Destination = ($"{asset["jobname"]}/");
 
                                                 if (!Ignorecompany)

@@ -132,7 +132,7 @@ namespace GarveTix.Tasks
 
         private bool UploadToKPortal(string sFile, string sCompany, string sPortalFolder)
         {            
-            string portalUrl = "https://portal.example/development-mvclocation/tracker/UploadImage/";
+            string portalUrl = ConfigSettings.GetSetting("PortalServer", "https://portal.example") + "/development-mvclocation/tracker/UploadImage/";
 
             string sFileName = Path.GetFileName(sFile);
             string sWorkingfolder = Path.GetFileName(Path.GetDirectoryName(sFile));
