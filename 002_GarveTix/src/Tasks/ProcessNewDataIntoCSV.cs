@@ -215,6 +215,7 @@ namespace GarveTix.Tasks
 
                                                 var DownloaderQueue = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
                                                 var fileName1 = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueFileGUID + ".drf";
+                                                Directory.CreateDirectory(DownloaderQueue);
 
                                                 File.WriteAllText(DownloaderQueue + fileName1, JsonConvert.SerializeObject(drf));
                                             }
