@@ -1,35 +1,29 @@
 Public Class JFLtoGRPTests
 
-    Private Function Convert(sFolder As String, jfl() As String, style() As String) As String
+    Private Function Convert(sFolder As String, jfl() As String, style() As String, Optional progress As List(Of Integer) = Nothing) As String
         Dim sJFL As String = Path.Combine(sFolder, "in.jfl")
         Dim sStyle As String = Path.Combine(sFolder, "in.sty")
         File.WriteAllLines(sJFL, jfl)
         If style IsNot Nothing Then File.WriteAllLines(sStyle, style)
         Dim sGRP As String = Path.Combine(sFolder, "out", "MAP.GRP")
         Dim conv As New JFLtoGRP
+        If progress IsNot Nothing Then AddHandler conv.eProgress, Sub(i) progress.Add(i)
         conv.ConvertJFLtoGRP(sJFL, sGRP, sStyle)
         Return sGRP
     End Function
 
     <Fact>
     Public Sub ConvertJFLtoGRP_writes_tiles_group_bag_colours_and_attributes()
-        Dim sFolder As String = NewFolder()
-        Dim sJFL As String = Path.Combine(sFolder, "in.jfl")
-        Dim sStyle As String = Path.Combine(sFolder, "in.sty")
-        File.WriteAllLines(sJFL, {
+        Dim progress As New List(Of Integer)
+
+        Dim sGRP As String = Convert(NewFolder(), {
             "{Company:""C"", Name:""N""},",
             "{_CLASS:""Parcel"",_FOID:""1"",_GEOM:""POLYGON((2000 2000,2100 2000,2100 2100,2000 2100,2000 2000))"",Kind:""A"",Label:""P1""},",
             "{_CLASS:""Pipe"",_FOID:""2"",_GEOM:""LINESTRING(2000 2000,2050 2050)"",Kind:""B"",Label:""L1""},",
             "{_CLASS:""Valve"",_FOID:""3"",_GEOM:""POINT(2010 2010)"",Kind:""A"",Label:""V1""},",
-            "{_CLASS:""TEXT"",_FOID:""4"",_GEOM:""POINT(2020 2020)"",TextStr:""Hello"",TextHeight:""2""}"})
-        File.WriteAllLines(sStyle, {"STYLEFIELD:""Kind""", "GRID:""A,Red,Filled,Wide,Square""", "GRID:""B,Blue,Empty,Standard,Dot""",
-                                    "ANNOFIELDS:""Label""", "ATTRIBFIELDS:""_FOID,Kind"""})
-        Dim sGRP As String = Path.Combine(sFolder, "out", "MAP.GRP")
-        Dim progress As New List(Of Integer)
-        Dim conv As New JFLtoGRP
-        AddHandler conv.eProgress, Sub(i) progress.Add(i)
-
-        conv.ConvertJFLtoGRP(sJFL, sGRP, sStyle)
+            "{_CLASS:""TEXT"",_FOID:""4"",_GEOM:""POINT(2020 2020)"",TextStr:""Hello"",TextHeight:""2""}"},
+            {"STYLEFIELD:""Kind""", "GRID:""A,Red,Filled,Wide,Square""", "GRID:""B,Blue,Empty,Standard,Dot""",
+             "ANNOFIELDS:""Label""", "ATTRIBFIELDS:""_FOID,Kind"""}, progress)
 
         Assert.Contains(100, progress)
         Dim bag = ReadBag(Path.ChangeExtension(sGRP, ".BAG"))
