@@ -45,7 +45,7 @@ namespace DAL.Models
         {
             DbCommand cmd = SQLServerHandler.Factory.CreateCommand();
             var names = Values(cmd, dict);
-            AddParameter(cmd, "@id", Convert.ToInt32(dict["id"]));
+            SQLServerHandler.AddParameter(cmd, "@id", Convert.ToInt32(dict["id"]));
             cmd.CommandText = LastUpdate() + "UPDATE " + SQLServerHandler.TableName(Schema, Name) + " SET " + string.Join(", ", names.Select((n, i) => "[" + n + "] = @p" + i)) +
                 " WHERE [id] = @id; SELECT @id";
             return cmd;
@@ -70,18 +70,10 @@ namespace DAL.Models
                 object value = pair.Value is JValue ? ((JValue)pair.Value).Value : pair.Value?.ToString();
                 bool isDate = type.StartsWith("date", StringComparison.OrdinalIgnoreCase) || type.StartsWith("timestamp", StringComparison.OrdinalIgnoreCase);
                 if (value != null && !isDate) value = Convert.ToString(value, CultureInfo.InvariantCulture);
-                AddParameter(cmd, "@p" + names.Count, value ?? DBNull.Value);
+                SQLServerHandler.AddParameter(cmd, "@p" + names.Count, value ?? DBNull.Value);
                 names.Add(pair.Key);
             }
             return names;
-        }
-
-        private static void AddParameter(DbCommand cmd, string name, object value)
-        {
-            DbParameter p = cmd.CreateParameter();
-            p.ParameterName = name;
-            p.Value = value;
-            cmd.Parameters.Add(p);
         }
     }
 }
