@@ -31,6 +31,7 @@ Public Class DesktopExternalDataSource
         If Not Path.IsPathRooted(sDB) And Setting("K-Integration") <> "" Then sDB = Path.Combine(Setting("K-Integration"), sDB)
         Using con As New SqliteConnection("Data Source=" & sDB)
             con.Open()
+            Dim tables As New Dictionary(Of String, List(Of String))
             Using tran As SqliteTransaction = con.BeginTransaction()
                 For Each sLine As String In File.ReadLines(sJFL)
                     Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
@@ -41,7 +42,7 @@ Public Class DesktopExternalDataSource
                         If Not fields.Contains(m.Groups(1).Value, StringComparer.OrdinalIgnoreCase) Then fields.Add(m.Groups(1).Value)
                     Next
                     Dim sTable As String = QuoteName(sClass)
-                    EnsureColumns(con, sTable, fields)
+                    EnsureColumns(con, sTable, fields, tables)
                     Using cmd As SqliteCommand = con.CreateCommand()
                         cmd.CommandText = "DELETE FROM " & sTable & " WHERE ""_FOID"" = @foid"
                         cmd.Parameters.AddWithValue("@foid", sFoid)
@@ -67,19 +68,24 @@ Public Class DesktopExternalDataSource
     End Function
 
     ''' <summary>
-    ''' Creates the table and adds any of the fields it lacks as TEXT columns.
+    ''' Creates the table and adds any of the fields it lacks as TEXT columns. tables keeps the
+    ''' columns of each table met so far, so each table is read once a load.
     ''' </summary>
-    Private Shared Sub EnsureColumns(con As SqliteConnection, sTable As String, fields As List(Of String))
-        Dim columns As New List(Of String)
+    Private Shared Sub EnsureColumns(con As SqliteConnection, sTable As String, fields As List(Of String), tables As Dictionary(Of String, List(Of String)))
+        Dim columns As List(Of String) = Nothing
         Using cmd As SqliteCommand = con.CreateCommand()
-            cmd.CommandText = "CREATE TABLE IF NOT EXISTS " & sTable & " (""_FOID"" TEXT)"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "PRAGMA table_info(" & sTable & ")"
-            Using rdr As SqliteDataReader = cmd.ExecuteReader()
-                While rdr.Read()
-                    columns.Add(rdr.GetString(1))
-                End While
-            End Using
+            If Not tables.TryGetValue(sTable, columns) Then
+                columns = New List(Of String)
+                tables(sTable) = columns
+                cmd.CommandText = "CREATE TABLE IF NOT EXISTS " & sTable & " (""_FOID"" TEXT)"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "PRAGMA table_info(" & sTable & ")"
+                Using rdr As SqliteDataReader = cmd.ExecuteReader()
+                    While rdr.Read()
+                        columns.Add(rdr.GetString(1))
+                    End While
+                End Using
+            End If
             For Each sField As String In fields
                 If columns.Contains(sField, StringComparer.OrdinalIgnoreCase) Then Continue For
                 cmd.CommandText = "ALTER TABLE " & sTable & " ADD COLUMN " & QuoteName(sField) & " TEXT"
