@@ -1,3 +1,6 @@
+' Mono 6.8 crashes now and then (SIGSEGV) when two test classes run at once; run them one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Reads back what JFLtoGRP writes: BAG contents, GRP records and tile entities.
 ''' </summary>
