@@ -38,8 +38,11 @@ Public Class DesktopExternalDataSource
                     Dim sFoid As String = ExtractJSONfield("_FOID", sLine)
                     If sClass = "" Or sFoid = "" Then Continue For
                     Dim fields As New List(Of String)
-                    For Each m As Match In Regex.Matches(sLine, "([A-Za-z_]\w*)\s*:\s*""[^""]*""")
-                        If Not fields.Contains(m.Groups(1).Value, StringComparer.OrdinalIgnoreCase) Then fields.Add(m.Groups(1).Value)
+                    Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                    For Each m As Match In Regex.Matches(sLine, "([A-Za-z_]\w*)\s*:\s*""([^""]*)""")
+                        If values.ContainsKey(m.Groups(1).Value) Then Continue For
+                        fields.Add(m.Groups(1).Value)
+                        values.Add(m.Groups(1).Value, m.Groups(2).Value)
                     Next
                     Dim sTable As String = QuoteName(sClass)
                     EnsureColumns(con, sTable, fields, tables)
@@ -51,7 +54,7 @@ Public Class DesktopExternalDataSource
                         Dim names As New List(Of String)
                         For i As Integer = 0 To fields.Count - 1
                             names.Add(QuoteName(fields(i)))
-                            cmd.Parameters.AddWithValue("@p" & i, ExtractJSONfield(fields(i), sLine))
+                            cmd.Parameters.AddWithValue("@p" & i, values(fields(i)))
                         Next
                         cmd.CommandText = "INSERT INTO " & sTable & " (" & String.Join(",", names) & ") VALUES (" &
                             String.Join(",", Enumerable.Range(0, fields.Count).Select(Function(i) "@p" & i)) & ")"
