@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using Tasks.Base;
 
@@ -31,17 +32,17 @@ namespace GarveTix
         {
             var tasks = new List<TaskBase>();
             var log = new TaskLog("GarveTix", logFile);
-            foreach (string name in names.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+            foreach (string name in names.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Select(n => n.Trim()))
             {
-                Type type = typeof(Program).Assembly.GetType("GarveTix.Tasks." + name.Trim());
+                Type type = typeof(Program).Assembly.GetType("GarveTix.Tasks." + name);
                 if (type == null || !typeof(TaskBase).IsAssignableFrom(type))
                 {
-                    log.Error("No task is named " + name.Trim() + "; skipped");
+                    log.Error("No task is named " + name + "; skipped");
                     continue;
                 }
                 var trigger = new Trigger(TimeSpan.FromMinutes(intervalMinutes));
                 tasks.Add((TaskBase)Activator.CreateInstance(type, trigger, logFile));
-                log.Info("Created task " + name.Trim() + ", " + trigger);
+                log.Info("Created task " + name + ", " + trigger);
             }
             return tasks;
         }
