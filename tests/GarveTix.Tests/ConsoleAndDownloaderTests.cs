@@ -58,6 +58,9 @@ namespace GarveTix.Tests
 
                 Assert.False(File.Exists(folder + "Photos/p.jpg"));
                 Assert.False(File.Exists(folder + "JPGMoveQueue/m.MVE"));
+
+                var third = System.Threading.Tasks.Task.Run(() => new ProcessNewDataIntoConsole(Every5, new FileInfo(folder + "t.log")).Execute());
+                Assert.True(third.Wait(TimeSpan.FromSeconds(30)), "the third run hangs: a config download's response is left open");
             }
         }
 

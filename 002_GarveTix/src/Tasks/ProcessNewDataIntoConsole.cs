@@ -115,6 +115,7 @@ namespace GarveTix.Tasks
                 int count;
                 while ((count = rs.Read(buffer, 0, buffer.Length)) != 0) fs.Write(buffer, 0, count);
                 fs.Close();
+                response.Close();
             }
             catch
             {
