@@ -617,6 +617,9 @@ Public Class JFLtoGRP
         _sAttribFields = ""
         _sAnnoFields = ""
         _bSplitIntoFolders = False
+        _sStyleValuse.Clear()
+        _sAnnoHeight = ""
+        DEFCELLSIZE = 200
         ' The COL file is deleted first, so a missing style file leaves none.
         DeleteFile(sCOLfile)
 
@@ -932,99 +935,43 @@ Public Class JFLtoGRP
         Dim lFilePos As Integer
         Dim finJFL As New StreamReader(sJFL)
         Dim bMoreToOutput As Boolean = False
-        While True
-            Dim inS As String = finJFL.ReadLine()
-            If inS Is Nothing Then Exit While
-            ' StreamReader reads ahead in blocks, so this position runs ahead of the lines handled
-            ' and progress is approximate.
-            lFilePos = finJFL.BaseStream.Position
-            Dim sStyleValue As String = ""
-            Dim sClass As String = ExtractJSONfield("_CLASS", inS)
-            Dim sGeom As String = ExtractJSONfield("_GEOM", inS)
+        Try
+            While True
+                Dim inS As String = finJFL.ReadLine()
+                If inS Is Nothing Then Exit While
+                ' StreamReader reads ahead in blocks, so this position runs ahead of the lines handled
+                ' and progress is approximate.
+                lFilePos = finJFL.BaseStream.Position
+                Dim sStyleValue As String = ""
+                Dim sClass As String = ExtractJSONfield("_CLASS", inS)
+                Dim sGeom As String = ExtractJSONfield("_GEOM", inS)
 
-            bMoreToOutput = False
-            If Not sGeom = "" And Not sClass = "" Then
-                If sGeom.StartsWith("POLYGON") Then
-                    Dim pts = New List(Of dPT3d)
-                    WKTtoPTS(sGeom, pts)
-                    If _sStyleAttribute <> "" Then
-                        sStyleValue = ExtractJSONfield(_sStyleAttribute, inS)
-                    End If
-                    If _sAnnoFields <> "" Then
-                        DoFeatureAnnotate(PolyCentre(pts), inS, _sAnnoFields)
-                    End If
-                    ' One LAY line is written per polyline or point entity, in the same order as
-                    ' _iEntNumber. Text labels add none.
-                    If _sAttribFields <> "" Then
-                        DoFeatureAttributes(inS, _sAttribFields)
-                    End If
-                    mmWritePolyline(pts, sStyleValue, True)
-                    _iEntNumber += 1
-                ElseIf sGeom.StartsWith("LINESTRING") Then
-                    Dim pts = New List(Of dPT3d)
-                    WKTtoPTS(sGeom, pts)
-                    Dim dLineLen As Double
-                    dLineLen = CalcTotalLength(pts, False)
-                    ' Lines of 10000 or more are skipped without output, as are features whose
-                    ' first point has X or Y at or below 1000.
-                    If dLineLen < 10000 And pts.First.X > 1000 And pts.First.Y > 1000 Then
+                bMoreToOutput = False
+                If Not sGeom = "" And Not sClass = "" Then
+                    If sGeom.StartsWith("POLYGON") Then
+                        Dim pts = New List(Of dPT3d)
+                        WKTtoPTS(sGeom, pts)
                         If _sStyleAttribute <> "" Then
                             sStyleValue = ExtractJSONfield(_sStyleAttribute, inS)
                         End If
                         If _sAnnoFields <> "" Then
-                            DoFeatureAnnotate(pts.First, inS, _sAnnoFields)
+                            DoFeatureAnnotate(PolyCentre(pts), inS, _sAnnoFields)
                         End If
+                        ' One LAY line is written per polyline or point entity, in the same order as
+                        ' _iEntNumber. Text labels add none.
                         If _sAttribFields <> "" Then
                             DoFeatureAttributes(inS, _sAttribFields)
                         End If
-                        mmWritePolyline(pts, sStyleValue, False)
+                        mmWritePolyline(pts, sStyleValue, True)
                         _iEntNumber += 1
-                    End If
-
-                Else
-                    If sGeom.StartsWith("POINT") And (sClass = "TEXT" Or inS.Contains("TextStr:")) Then
-                        Dim ptextStart As dPT3d = WKTtoPT(sGeom)
-                        If ptextStart.X > 1000 And ptextStart.Y > 1000 Then
-                            Dim sTextData As String
-                            Dim dTextHeight As Double
-                            Dim dTextRot As Double
-
-                            sTextData = ExtractJSONfield("TEXTSTR", inS)
-                            dTextHeight = ToDouble(ExtractJSONfield("TEXTHGT", inS))
-                            dTextRot = ToDouble(ExtractJSONfield("TEXTROT", inS))
-                            If dTextHeight = 0 Then dTextHeight = ToDouble(ExtractJSONfield("TextHeight", inS))
-                            If dTextRot = 0 Then dTextRot = ToDouble(ExtractJSONfield("TextOrientation", inS))
-                            ' Formatted text keeps only the part after the first semicolon. For
-                            ' grouped formats, braces are removed first.
-                            If sTextData.StartsWith("\") And sTextData.Contains(";") Then sTextData = getCSVField(1, sTextData, ";")
-                            If sTextData.StartsWith("{") And sTextData.Contains(";") Then
-                                sTextData = sTextData.Replace("{", "").Replace("}", "")
-                                sTextData = getCSVField(1, sTextData, ";")
-                            End If
-
-                            If dTextHeight = 0 Then dTextHeight = 1
-                            ' Heights over 25 are dropped by emptying the text.
-                            If dTextHeight > 25 Then sTextData = ""
-                            ' \P splits the text into lines, and each next line is moved by
-                            ' NewLineCalc.
-                            sTextData = sTextData.Replace("\P", "<CR>")
-                            If Not sTextData.Contains("<CR>") Then
-                                If sTextData <> "" Then mmWriteText(ptextStart, sTextData, dTextHeight * 0.9, dTextRot)
-
-                            Else
-                                Dim s1 As String = sTextData.Replace("<CR>", "|")
-                                Dim ls1() As String = s1.Split("|"c)
-                                For Each s2 As String In ls1
-                                    If s2 <> "" Then mmWriteText(ptextStart, s2, dTextHeight * 0.9, dTextRot)
-                                    ptextStart = NewLineCalc(1, ptextStart, dTextHeight, dTextRot)
-                                Next
-                            End If
-                        End If
-
-                    ElseIf sGeom.StartsWith("POINT") Then
+                    ElseIf sGeom.StartsWith("LINESTRING") Then
                         Dim pts = New List(Of dPT3d)
-                        pts.Add(WKTtoPT(sGeom))
-                        If pts.First.X > 1000 And pts.First.Y > 1000 Then
+                        WKTtoPTS(sGeom, pts)
+                        Dim dLineLen As Double
+                        dLineLen = CalcTotalLength(pts, False)
+                        ' Lines of 10000 or more are skipped without output, as are features whose
+                        ' first point has X or Y at or below 1000.
+                        If dLineLen < 10000 And pts.First.X > 1000 And pts.First.Y > 1000 Then
                             If _sStyleAttribute <> "" Then
                                 sStyleValue = ExtractJSONfield(_sStyleAttribute, inS)
                             End If
@@ -1038,32 +985,93 @@ Public Class JFLtoGRP
                             _iEntNumber += 1
                         End If
 
+                    Else
+                        If sGeom.StartsWith("POINT") And (sClass = "TEXT" Or inS.Contains("TextStr:")) Then
+                            Dim ptextStart As dPT3d = WKTtoPT(sGeom)
+                            If ptextStart.X > 1000 And ptextStart.Y > 1000 Then
+                                Dim sTextData As String
+                                Dim dTextHeight As Double
+                                Dim dTextRot As Double
+
+                                sTextData = ExtractJSONfield("TEXTSTR", inS)
+                                dTextHeight = ToDouble(ExtractJSONfield("TEXTHGT", inS))
+                                dTextRot = ToDouble(ExtractJSONfield("TEXTROT", inS))
+                                If dTextHeight = 0 Then dTextHeight = ToDouble(ExtractJSONfield("TextHeight", inS))
+                                If dTextRot = 0 Then dTextRot = ToDouble(ExtractJSONfield("TextOrientation", inS))
+                                ' Formatted text keeps only the part after the first semicolon. For
+                                ' grouped formats, braces are removed first.
+                                If sTextData.StartsWith("\") And sTextData.Contains(";") Then sTextData = getCSVField(1, sTextData, ";")
+                                If sTextData.StartsWith("{") And sTextData.Contains(";") Then
+                                    sTextData = sTextData.Replace("{", "").Replace("}", "")
+                                    sTextData = getCSVField(1, sTextData, ";")
+                                End If
+
+                                If dTextHeight = 0 Then dTextHeight = 1
+                                ' Heights over 25 are dropped by emptying the text.
+                                If dTextHeight > 25 Then sTextData = ""
+                                ' \P splits the text into lines, and each next line is moved by
+                                ' NewLineCalc.
+                                sTextData = sTextData.Replace("\P", "<CR>")
+                                If Not sTextData.Contains("<CR>") Then
+                                    If sTextData <> "" Then mmWriteText(ptextStart, sTextData, dTextHeight * 0.9, dTextRot)
+
+                                Else
+                                    Dim s1 As String = sTextData.Replace("<CR>", "|")
+                                    Dim ls1() As String = s1.Split("|"c)
+                                    For Each s2 As String In ls1
+                                        If s2 <> "" Then mmWriteText(ptextStart, s2, dTextHeight * 0.9, dTextRot)
+                                        ptextStart = NewLineCalc(1, ptextStart, dTextHeight, dTextRot)
+                                    Next
+                                End If
+                            End If
+
+                        ElseIf sGeom.StartsWith("POINT") Then
+                            Dim pts = New List(Of dPT3d)
+                            pts.Add(WKTtoPT(sGeom))
+                            If pts.First.X > 1000 And pts.First.Y > 1000 Then
+                                If _sStyleAttribute <> "" Then
+                                    sStyleValue = ExtractJSONfield(_sStyleAttribute, inS)
+                                End If
+                                If _sAnnoFields <> "" Then
+                                    DoFeatureAnnotate(pts.First, inS, _sAnnoFields)
+                                End If
+                                If _sAttribFields <> "" Then
+                                    DoFeatureAttributes(inS, _sAttribFields)
+                                End If
+                                mmWritePolyline(pts, sStyleValue, False)
+                                _iEntNumber += 1
+                            End If
+
+                        End If
                     End If
                 End If
-            End If
 
-            FireProgress(lFilePos, lTotFilebytes)
-            bMoreToOutput = True
-        End While
-        ' The last tile stays open until here. It must be closed before ReBuildMMGroup reads the
-        ' tile headers.
-        If Not _sw Is Nothing Then
-            _sw.Close()
-            _sw = Nothing
-        End If
-        If Not _br Is Nothing Then
-            _br.Close()
-            _br = Nothing
-        End If
-        If Not _fin Is Nothing Then
-            _fin.Close()
-            _fin = Nothing
-        End If
-        If Not _srLAY Is Nothing Then
-            _srLAY.Close()
-            _srLAY = Nothing
-        End If
-        finJFL.Close()
+                FireProgress(lFilePos, lTotFilebytes)
+                bMoreToOutput = True
+            End While
+        Finally
+            ' The last tile stays open until here. It must be closed before ReBuildMMGroup reads the
+            ' tile headers.
+            If Not _sw Is Nothing Then
+                _sw.Close()
+                _sw = Nothing
+            End If
+            If Not _br Is Nothing Then
+                _br.Close()
+                _br = Nothing
+            End If
+            If Not _fin Is Nothing Then
+                _fin.Close()
+                _fin = Nothing
+            End If
+            ' With the tile closed, the next conversion must open its first tile anew.
+            _scurrFileNum = ""
+            If Not _srLAY Is Nothing Then
+                _srLAY.Close()
+                _srLAY = Nothing
+            End If
+            finJFL.Close()
+        End Try
         ' In split mode, each subfolder gets its own GRP and BAG named after the folder.
         If _bSplitIntoFolders = False Then
             ReBuildMMGroup(sGRP)

@@ -1,12 +1,12 @@
 Public Class JFLtoGRPTests
 
-    Private Function Convert(sFolder As String, jfl() As String, style() As String, Optional progress As List(Of Integer) = Nothing) As String
+    Private Function Convert(sFolder As String, jfl() As String, style() As String, Optional progress As List(Of Integer) = Nothing, Optional conv As JFLtoGRP = Nothing) As String
         Dim sJFL As String = Path.Combine(sFolder, "in.jfl")
         Dim sStyle As String = Path.Combine(sFolder, "in.sty")
         File.WriteAllLines(sJFL, jfl)
         If style IsNot Nothing Then File.WriteAllLines(sStyle, style)
         Dim sGRP As String = Path.Combine(sFolder, "out", "MAP.GRP")
-        Dim conv As New JFLtoGRP
+        If conv Is Nothing Then conv = New JFLtoGRP
         If progress IsNot Nothing Then AddHandler conv.eProgress, Sub(i) progress.Add(i)
         conv.ConvertJFLtoGRP(sJFL, sGRP, sStyle)
         Return sGRP
@@ -43,6 +43,19 @@ Public Class JFLtoGRPTests
         Dim lay() As String = File.ReadAllLines(Path.ChangeExtension(sGRP, ".LAY"))
         Assert.Equal({"***,64,_FOID,Kind", "1,A,", "2,B,", "3,A,"}, lay.Select(Function(l) l.TrimEnd()).ToArray())
         Assert.All(lay, Sub(l) Assert.Equal(62, l.Length))
+    End Sub
+
+    <Fact>
+    Public Sub A_second_conversion_on_the_same_instance_opens_its_tiles_and_styles_anew()
+        Dim sFolder As String = NewFolder()
+        Dim conv As New JFLtoGRP
+        Dim jfl() As String = {"{_CLASS:""Pipe"",_FOID:""1"",_GEOM:""LINESTRING(2000 2000,2050 2050)"",Kind:""C""}"}
+        Convert(sFolder, jfl, {"STYLEFIELD:""Kind""", "GRID:""A,Red,Filled,Wide,Square""", "GRID:""B,Blue,Empty,Standard,Dot"""}, conv:=conv)
+
+        Dim sGRP As String = Convert(sFolder, jfl, {"STYLEFIELD:""Kind""", "GRID:""B,Blue,Empty,Standard,Dot""", "GRID:""C,Red,Filled,Wide,Square"""}, conv:=conv)
+
+        ' The first entity's style index follows the 41-byte tile header and 13 bytes of its header.
+        Assert.Equal(CByte(2), ReadBag(Path.ChangeExtension(sGRP, ".BAG"))("0001000010L.PMM")(54))
     End Sub
 
     <Fact>
