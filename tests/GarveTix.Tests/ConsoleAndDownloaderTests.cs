@@ -86,6 +86,9 @@ namespace GarveTix.Tests
                 Request(queue, "ok.drf", new DownloadRequest { Source = web.Url + "/store/Acme/v.jpg", Destination = "Job1/" });
                 Request(queue, "missing.drf", new DownloadRequest { Source = web.Url + "/store/Acme/none.jpg", Destination = "", DownloadAttempts = 8 });
                 Request(queue, "outside.drf", new DownloadRequest { Source = web.Url + "/store/Acme/v.jpg", Destination = "../" });
+                string broken = "{\"Source\":\"" + web.Url + "/store/Acme/v.jpg\",\"Destination\":\"Job";
+                File.WriteAllText(queue + "broken.drf", broken);
+                File.WriteAllText(queue + "empty.drf", "");
                 Settings.Set("DownloaderQueue", queue, "DownloaderLocation", folder + "Photos/");
 
                 new Downloader(Every5, new FileInfo(folder + "t.log")).Execute();
@@ -95,6 +98,7 @@ namespace GarveTix.Tests
                 Assert.Equal(9, Read(queue + "missing.drf").DownloadAttempts);
                 Assert.Contains("outside the downloader location", Read(queue + "outside.drf").LastError);
                 Assert.False(File.Exists(folder + "v.jpg"));
+                Assert.Equal(broken, File.ReadAllText(queue + "broken.drf"));
 
                 new Downloader(Every5, new FileInfo(folder + "t.log")).Execute();
 

@@ -66,7 +66,8 @@ namespace GarveTix.Tasks
                         // The pause file is checked again before each request, so a batch can be
                         // stopped partway through.
                         if (File.Exists(queue + "~pause.txt")) { break; }
-                        DownloadRequest downloadRequest = new DownloadRequest();
+                        var filewatch = Stopwatch.StartNew();
+                        DownloadRequest downloadRequest = null;
                         try
                         {
                             var readText = File.ReadAllText(queue + file);
@@ -118,38 +119,40 @@ namespace GarveTix.Tasks
                         }
                         catch (Exception exception)
                         {
-                            //log the error
-                            downloadRequest.LastError = exception.Message;
-                            // The error is saved into the request file, so it stays visible while
-                            // the request waits in the queue for the next attempt.
-                            File.WriteAllText(queue + file, JsonConvert.SerializeObject(downloadRequest));
-                            // Failure limit: 10 attempts in total. Below that, the request stays
-                            // in the queue and is retried on the next run.
-                            if (downloadRequest.DownloadAttempts >= 10)
+                            // A request file that holds no request is left in the queue as it is.
+                            if (downloadRequest != null)
                             {
-                                Log.Info("  Download attempts exceded.");
-                                // The count is reset before the move, so a request taken out of
-                                // Failed and put back in the queue gets 10 new attempts.
-                                downloadRequest.DownloadAttempts = 0;
+                                //log the error
+                                downloadRequest.LastError = exception.Message;
+                                // The error is saved into the request file, so it stays visible while
+                                // the request waits in the queue for the next attempt.
                                 File.WriteAllText(queue + file, JsonConvert.SerializeObject(downloadRequest));
-                                Log.Info("  Moving file to failed folder");
-                                //move it to the failed folder
-                                Directory.CreateDirectory(queue + "Failed");
-                                //delete the file and overwrite
-                                if (File.Exists(queue + "Failed\\" + file)) File.Delete(queue + "Failed\\" + file);
-                                File.Move(queue + file, queue + "Failed\\" + file);
-                                Log.Info("  Move succeeded.");
+                                // Failure limit: 10 attempts in total. Below that, the request stays
+                                // in the queue and is retried on the next run.
+                                if (downloadRequest.DownloadAttempts >= 10)
+                                {
+                                    Log.Info("  Download attempts exceded.");
+                                    // The count is reset before the move, so a request taken out of
+                                    // Failed and put back in the queue gets 10 new attempts.
+                                    downloadRequest.DownloadAttempts = 0;
+                                    File.WriteAllText(queue + file, JsonConvert.SerializeObject(downloadRequest));
+                                    Log.Info("  Moving file to failed folder");
+                                    //move it to the failed folder
+                                    Directory.CreateDirectory(queue + "Failed");
+                                    //delete the file and overwrite
+                                    if (File.Exists(queue + "Failed\\" + file)) File.Delete(queue + "Failed\\" + file);
+                                    File.Move(queue + file, queue + "Failed\\" + file);
+                                    Log.Info("  Move succeeded.");
+                                }
                             }
                             Log.Error("Error " + exception);
 
                         }
                         finally
                         {
-                            // This stopwatch covers the whole run and is never restarted, so each
-                            // per-file time is the total since the run began. Stopping it has no
-                            // effect after the first file.
-                            executionwatch.Stop();
-                            Log.Info("  Download processing Completed " + file + " in " + executionwatch.Elapsed);
+                            // Each file has its own stopwatch; the run's stopwatch goes on for the total.
+                            filewatch.Stop();
+                            Log.Info("  Download processing Completed " + file + " in " + filewatch.Elapsed);
 
                         }
                     }

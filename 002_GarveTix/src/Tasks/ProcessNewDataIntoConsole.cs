@@ -77,7 +77,7 @@ namespace GarveTix.Tasks
 
         private bool UpdateConsoleConfigFiles()
         {
-            string params1 = $"/api/getconsoleconfig?username={username}&password={password}&company={company}";            
+            string params1 = $"/api/getconsoleconfig?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}";            
             string fullURL = integrationServer + params1;
 
             string tmpFile = exportFolder + @"\ConsoleConfigs.zip";
@@ -105,20 +105,23 @@ namespace GarveTix.Tasks
                     request.Proxy = p;
                 }
 
-                WebResponse response = request.GetResponse();
-                Stream rs = response.GetResponseStream();
+                using (WebResponse response = request.GetResponse())
+                using (Stream rs = response.GetResponseStream())
+                {
+                    byte[] buffer = new byte[1024];
 
-                byte[] buffer = new byte[1024];
-
-                FileStream fs = new FileStream(tmpFile, FileMode.Create);
-
-                int count;
-                while ((count = rs.Read(buffer, 0, buffer.Length)) != 0) fs.Write(buffer, 0, count);
-                fs.Close();
-                response.Close();
+                    using (FileStream fs = new FileStream(tmpFile, FileMode.Create))
+                    {
+                        int count;
+                        while ((count = rs.Read(buffer, 0, buffer.Length)) != 0) fs.Write(buffer, 0, count);
+                        fs.Close();
+                    }
+                    response.Close();
+                }
             }
-            catch
+            catch (Exception ex)
             {
+                this.Log.Error("Error " + ex);
                 return false;
             }
 

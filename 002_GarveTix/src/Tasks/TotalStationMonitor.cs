@@ -85,9 +85,8 @@ namespace GarveTix.Tasks
 
                         Log.Info("Uploading jfl file");
 
-                        // ASCII encoding turns any non-ASCII character into "?" in the uploaded
-                        // copy, while the local file is written as UTF-8.
-                        var data = Encoding.ASCII.GetBytes(baseJfLFile);
+                        // The uploaded copy is UTF-8, as the local file is.
+                        var data = Encoding.UTF8.GetBytes(baseJfLFile);
                         WebClient client = new WebClient();
 
                         NameValueCollection putdata = new NameValueCollection();
