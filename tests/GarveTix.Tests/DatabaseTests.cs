@@ -22,13 +22,13 @@ namespace GarveTix.Tests
                 Settings.Set("FeatClass", featClass, "ExportFolder", folder);
                 new ProcessNewDataIntoDatabase(Every5, new FileInfo(folder + "t.log")).Execute();
                 File.WriteAllText(web.Folder + "records.json", new JArray(
-                    Web.Record("V-1", featClass, "2026-12-01T10:30:00", new JObject { ["Size"] = "150" }),
+                    Web.Record("V-1", featClass, "2026-12-01T10:30:00", new JObject { ["Size"] = "Ø150" }),
                     Web.Record("V-2", featClass, "2026-12-01T11:30:00", new JObject { ["Size"] = "200" })).ToString());
 
                 new ProcessNewDataIntoDatabase(Every5, new FileInfo(folder + "t.log")).Execute();
 
                 var rows = Db.Rows(db, "SELECT [id], [foid], [size], [created], [modified] FROM [" + featClass + "] ORDER BY [id]");
-                Assert.Equal(new[] { "1:V-1:150", "2:V-2:200" }, rows.Select(r => r["id"] + ":" + r["foid"] + ":" + r["size"]));
+                Assert.Equal(new[] { "1:V-1:Ø150", "2:V-2:200" }, rows.Select(r => r["id"] + ":" + r["foid"] + ":" + r["size"]));
                 Assert.Equal(new DateTime(2026, 12, 1, 10, 30, 0), (DateTime)rows[0]["modified"]);
                 Assert.Single(Db.Rows(db, "SELECT [LastUpdate] FROM [" + featClass + "_LastUpdate]"));
                 Assert.Equal("01/Dec/2026 11:30:00.0000000", File.ReadAllText(folder + "DatabaseLastImported.txt"));
@@ -43,7 +43,10 @@ namespace GarveTix.Tests
             using (var web = new Web(new JArray()))
             {
                 string folder = Settings.NewFolder();
-                Settings.Set("MasterConsolePath", folder);
+                Settings.Set("MasterConsolePath", Settings.NewFolder(), "PortalServer", web.Url + "/api");
+                new AssignJobsFromDatabase(Every5, new FileInfo(folder + "t.log")).Execute();
+                Assert.Equal(2, Db.Rows(db, "SELECT [id] FROM [NewMeterReading] WHERE [Sched] IS NULL").Count);
+                Settings.Set("MasterConsolePath", folder, "PortalServer", web.Url);
 
                 new AssignJobsFromDatabase(Every5, new FileInfo(folder + "t.log")).Execute();
 

@@ -56,11 +56,11 @@ namespace GarveTix.Tests
             int port = ((IPEndPoint)probe.LocalEndpoint).Port;
             probe.Stop();
             Url = "http://127.0.0.1:" + port;
-            File.WriteAllText(Folder + "account.json", "{\"username\":\"u\",\"password\":\"p\"}");
+            File.WriteAllText(Folder + "account.json", "{\"username\":\"u\",\"password\":\"p&+1\"}");
             File.WriteAllText(Folder + "records.json", records.ToString());
             server = new IntegrationServer.Server(port, Folder);
             server.Start();
-            Settings.Set("IntegrationServer", Url, "PortalServer", Url, "FileStoreServer", Url, "Username", "u", "Password", "p", "Company", "Acme");
+            Settings.Set("IntegrationServer", Url, "PortalServer", Url, "FileStoreServer", Url, "Username", "u", "Password", "p&+1", "Company", "Acme");
         }
 
         public static JObject Record(string foid, string featClass, string modified, JObject json)

@@ -13,7 +13,7 @@ namespace GarveTix.Tests
     {
         private static JArray Valves()
         {
-            return new JArray(Web.Record("V-1", "Valve", "2026-12-01T09:30:00", new JObject { ["Size"] = "100", ["Photo"] = "valve1.jpg" }),
+            return new JArray(Web.Record("V-1", "Valve", "2026-12-01T09:30:00", new JObject { ["Size"] = "Ø100", ["Photo"] = "valve1.jpg", ["Sketch"] = "valve1.jpg" }),
                 Web.Record("V-2", "Valve", "2026-12-01T10:30:00", new JObject { ["Size"] = "150", ["Photo"] = "" }),
                 Web.Record("P-1", "Pipe", "2026-12-01T11:30:00", new JObject { ["Size"] = "20" }));
         }
@@ -24,11 +24,11 @@ namespace GarveTix.Tests
         }
 
         [Theory]
-        [InlineData("ProcessNewDataIntoJson", "JSONExportFolder", "*.json", "FileLastImported.txt", "\"foid\":\"V-1\",\"featclass\":\"Valve\"", 0)]
-        [InlineData("ProcessNewDataIntoCSV", "CSVExportFolder", "*.csv", "CSVLastImported.txt", "V-1,Valve,Acme,POINT(2010 2010),Job1,", 1)]
-        [InlineData("ProcessNewDataIntoJFL", "JFLExportFolder", "*.jfl", "JFLLastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"100\",Photo:\"valve1.jpg\"}", 1)]
-        [InlineData("ProcessNewDataIntoESRI", "ESRIExportFolder", "*.jfl", "ESRILastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"100\"", 0)]
-        [InlineData("ProcessNewDataIntoSqlLite", "ESRIExportFolder", "*.jfl", "SqlLiteLastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"100\"", 0)]
+        [InlineData("ProcessNewDataIntoJson", "JSONExportFolder", "*.json", "FileLastImported.txt", "\"foid\":\"V-1\",\"featclass\":\"Valve\",\"company\":\"Acme\",\"geom\":\"POINT(2010 2010)\",\"jobname\":\"Job1\",\"created\":\"2026-12-01T09:00:00\",\"modified\":\"2026-12-01T09:30:00\",\"json\":{\"Size\":\"Ø100\",\"Photo\":\"valve1.jpg\",\"Sketch\":\"valve1.jpg\"}}", 0)]
+        [InlineData("ProcessNewDataIntoCSV", "CSVExportFolder", "*.csv", "CSVLastImported.txt", "V-1,Valve,Acme,POINT(2010 2010),Job1,01/12/2026 09:00:00,01/12/2026 09:30:00,Ø100,valve1.jpg,valve1.jpg", 2)]
+        [InlineData("ProcessNewDataIntoJFL", "JFLExportFolder", "*.jfl", "JFLLastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"Ø100\",Photo:\"valve1.jpg\",Sketch:\"valve1.jpg\"}", 2)]
+        [InlineData("ProcessNewDataIntoESRI", "ESRIExportFolder", "*.jfl", "ESRILastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"Ø100\"", 0)]
+        [InlineData("ProcessNewDataIntoSqlLite", "ESRIExportFolder", "*.jfl", "SqlLiteLastImported.txt", "{_CLASS:\"Valve\",_FOID:\"V-1\",_GEOM:\"POINT(2010 2010)\",Size:\"Ø100\"", 0)]
         public void A_data_task_writes_the_new_records_of_its_class_and_asks_from_the_last_one_next_time(string task, string folderKey, string pattern, string stampFile, string expected, int downloads)
         {
             using (var web = new Web(Valves()))
@@ -50,6 +50,24 @@ namespace GarveTix.Tests
             }
         }
 
+        [Theory]
+        [InlineData("ProcessNewDataIntoESRI", "ESRILastImported.txt")]
+        [InlineData("ProcessNewDataIntoSqlLite", "SqlLiteLastImported.txt")]
+        public void A_record_that_fails_is_asked_for_again_next_time(string task, string stampFile)
+        {
+            JArray records = Valves();
+            records[1]["json"] = null;
+            using (new Web(records))
+            {
+                string folder = Settings.NewFolder();
+                Settings.Set("ESRIExportFolder", folder, "FeatClass", "Valve", "IntergrationDatabase", folder + "field.db");
+
+                Run(task, folder);
+
+                Assert.Equal("01/Dec/2026 09:30:00.0000000", File.ReadAllText(folder + stampFile));
+            }
+        }
+
         [Fact]
         public void ProcessNewDataIntoSqlLite_loads_the_records_into_the_SQLite_file()
         {
@@ -65,7 +83,7 @@ namespace GarveTix.Tests
                     con.Open();
                     var cmd = con.CreateCommand();
                     cmd.CommandText = "SELECT group_concat(_FOID || ':' || Size) FROM (SELECT * FROM Valve ORDER BY _FOID)";
-                    Assert.Equal("V-1:100,V-2:150", cmd.ExecuteScalar());
+                    Assert.Equal("V-1:Ø100,V-2:150", cmd.ExecuteScalar());
                 }
             }
         }

@@ -68,13 +68,12 @@ namespace GarveTix.Tasks
                     if (uploadTask.Result)
                     {
                         Log.Info("CSV file uploaded successfully.");
+                        s.UpdateSched("", "NewMeterReading");
                     }
                     else
                     {
                         Log.Info("CSV file upload failed.");
                     }
-
-                    s.UpdateSched("", "NewMeterReading");
                 }
             }
             catch (Exception ex)

@@ -111,12 +111,12 @@ namespace GarveTix.Tasks
                     var SRID = ConfigurationManager.AppSettings["SRID"];
 
                     string apiCall = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}&srid={5}",
-                        username,
-                        password,
-                        company,
-                        featClass,
+                        WebUtility.UrlEncode(username),
+                        WebUtility.UrlEncode(password),
+                        WebUtility.UrlEncode(company),
+                        WebUtility.UrlEncode(featClass),
                         LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"),
-                        SRID
+                        WebUtility.UrlEncode(SRID)
                         );
 
                     var apiAddress = this.integrationServer + apiCall;
@@ -129,7 +129,7 @@ namespace GarveTix.Tasks
                     request.ContentLength = 0;
                     var response = request.GetResponse();
 
-                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                     {
                         var line = sr.ReadToEnd();
                         if (line != "")
@@ -214,7 +214,7 @@ namespace GarveTix.Tasks
                                                 }
 
                                                 var DownloaderQueue = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
-                                                var fileName1 = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueFileGUID + ".drf";
+                                                var fileName1 = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueFileGUID + "-" + Guid.NewGuid().ToString().Substring(1, 6) + ".drf";
                                                 Directory.CreateDirectory(DownloaderQueue);
 
                                                 File.WriteAllText(DownloaderQueue + fileName1, JsonConvert.SerializeObject(drf));

@@ -101,10 +101,10 @@ namespace GarveTix.Tasks
 
 
                     string apiCall = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}",
-                        username,
-                        password,
-                        company,
-                        featClass,
+                        WebUtility.UrlEncode(username),
+                        WebUtility.UrlEncode(password),
+                        WebUtility.UrlEncode(company),
+                        WebUtility.UrlEncode(featClass),
                         LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")
                         );
 
@@ -118,7 +118,7 @@ namespace GarveTix.Tasks
                     request.ContentLength = 0;
                     var response = request.GetResponse();
 
-                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                     {
                         var line = sr.ReadToEnd();
                         if (line != "")
@@ -171,7 +171,7 @@ namespace GarveTix.Tasks
 
 
                                     String geodatabase = ConfigurationManager.AppSettings["ESRIMXD"];
-                                    DateTime maxModified = (DateTime)geoJsonObject.LastOrDefault()["modified"];
+                                    DateTime maxModified = (DateTime)asset["modified"];
 
                                     File.WriteAllText(exportFolder + "ESRILastImported.txt", maxModified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 

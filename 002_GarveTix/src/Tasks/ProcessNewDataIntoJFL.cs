@@ -90,7 +90,7 @@ namespace GarveTix.Tasks
                         }
 
                         var DownloaderQueue = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
-                        var fileName = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueId + ".drf";
+                        var fileName = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueId + "-" + Guid.NewGuid().ToString().Substring(1, 6) + ".drf";
                         Directory.CreateDirectory(DownloaderQueue);
                         File.WriteAllText(DownloaderQueue + fileName, JsonConvert.SerializeObject(drf));
                     }
@@ -134,10 +134,10 @@ namespace GarveTix.Tasks
 
 
                     string apiCall = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}",
-                        username,
-                        password,
-                        company,
-                        featClass,
+                        WebUtility.UrlEncode(username),
+                        WebUtility.UrlEncode(password),
+                        WebUtility.UrlEncode(company),
+                        WebUtility.UrlEncode(featClass),
                         LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")
                         );
 
@@ -168,7 +168,7 @@ namespace GarveTix.Tasks
 
                     response = request.GetResponse();
 
-                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                    using (var sr = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                     {
                         var line = sr.ReadToEnd();
                         if (line != "")

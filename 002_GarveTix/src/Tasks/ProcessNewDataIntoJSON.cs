@@ -50,13 +50,13 @@ namespace GarveTix.Tasks
 
 
 
-                // The values are placed in the query string without URL encoding. Characters such
-                // as & or spaces in the settings would change the request.
+                // The values are URL-encoded, so characters such as & or spaces in the settings
+                // reach the server as they are.
                 string getcommand = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}",
-                    username,
-                    password,
-                    company,
-                    featClass,
+                    WebUtility.UrlEncode(username),
+                    WebUtility.UrlEncode(password),
+                    WebUtility.UrlEncode(company),
+                    WebUtility.UrlEncode(featClass),
                     lastmodified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
                 var connectionstring = integrationServer + getcommand;
@@ -67,7 +67,7 @@ namespace GarveTix.Tasks
                 httpWebRequest.Method = WebRequestMethods.Http.Post;
                 httpWebRequest.ContentLength = 0;
                 var httpResponse = httpWebRequest.GetResponse();
-                using (var streamReader = new StreamReader(httpResponse.GetResponseStream(), System.Text.Encoding.ASCII))
+                using (var streamReader = new StreamReader(httpResponse.GetResponseStream(), System.Text.Encoding.UTF8))
                 {
                     var result = streamReader.ReadToEnd();
                     //but only because we have results will we continue

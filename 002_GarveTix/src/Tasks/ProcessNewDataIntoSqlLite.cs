@@ -73,7 +73,7 @@ namespace GarveTix.Tasks
                 else
                     File.AppendAllText(exportFolder + "SqlLiteLastImported.txt", startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                string params1 = $"/api/getdata?username={username}&password={password}&company={company}&featclass={featClass}&startdate={startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
+                string params1 = $"/api/getdata?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}&featclass={WebUtility.UrlEncode(featClass)}&startdate={startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
                 string fullURL = integrationServer + params1;
 
                 Log.Info("Attempting to connect to: " + integrationServer + "/api/getdata");
@@ -85,7 +85,7 @@ namespace GarveTix.Tasks
 
                 WebResponse response = request.GetResponse();
 
-                using (StreamReader readStream = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                using (StreamReader readStream = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
 
                     string readStreamAsString = readStream.ReadToEnd();
@@ -136,8 +136,8 @@ namespace GarveTix.Tasks
                                 DesktopExternalDataSource c = new DesktopExternalDataSource();
                                 c.LoadExternalDBFromJFL(intergrationDatabase, newJFLFile);
 
-                                //We now need to update our 'Service' file with the date from the records
-                                DateTime dtModified = a.LastOrDefault()["modified"].Value<DateTime>();
+                                //We now need to update our 'Service' file with the date of this record
+                                DateTime dtModified = asset["modified"].Value<DateTime>();
 
                                 File.WriteAllText(exportFolder + "SqlLiteLastImported.txt", dtModified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
                             }
