@@ -49,7 +49,7 @@ Public Class JFLtoGRP
     Private _srLAY As StreamWriter = Nothing
     Private _mmFileHeader As New mmFileHeader
     Private _sStyleAttribute As String
-    Private _sStyleValuse As New List(Of String)
+    Private _sStyleValues As New List(Of String)
     Private _sAnnoFields As String
     Private _sAttribFields As String
     Private _sAnnoHeight As String
@@ -266,7 +266,7 @@ Public Class JFLtoGRP
     ''' </summary>
     Private Function FindStyleInx(sStyleValue As String) As Integer
         Dim iC As Integer = 1
-        For Each s1 As String In _sStyleValuse
+        For Each s1 As String In _sStyleValues
             If sStyleValue = s1 Then Return iC
             iC += 1
         Next
@@ -274,9 +274,9 @@ Public Class JFLtoGRP
     End Function
 
     Private Sub mmWriteText(pt As dPT3d, strText As String, dHgt As Double, dOrien As Double)
-        Dim s1 As New mmFileHeader
-        Dim s2 As New mmEntityHeader
-        Dim s3 As New mmText_type
+        Dim mmHeader As New mmFileHeader
+        Dim mmEntity As New mmEntityHeader
+        Dim mmText As New mmText_type
         Dim dpttext As New dPoint
         dpttext.dX = pt.X
         dpttext.dY = pt.Y
@@ -285,38 +285,38 @@ Public Class JFLtoGRP
         ' writer then returns to where this entity goes.
         Dim currpos As Integer = _sw.BaseStream.Position
         _br.BaseStream.Position = 0
-        s1.read(_br)
+        mmHeader.read(_br)
         _sw.Seek(currpos, SeekOrigin.Begin)
-        s2.ID1 = 0
-        s2.ID2 = 0
-        s2.inxFeatureCode = 0
-        s2.inxMake = 0
-        s2.inxTheme = 0
-        s2.mmEntityType = 3
+        mmEntity.ID1 = 0
+        mmEntity.ID2 = 0
+        mmEntity.inxFeatureCode = 0
+        mmEntity.inxMake = 0
+        mmEntity.inxTheme = 0
+        mmEntity.mmEntityType = 3
         ' 20 is the byte size of mmText_type (two Doubles and two Shorts), which precedes the text
         ' bytes.
-        s2.ilen = strText.Length + 20
-        s2.write(_sw)
+        mmEntity.ilen = strText.Length + 20
+        mmEntity.write(_sw)
 
-        s3.Position.dX = pt.X
-        s3.Position.dY = pt.Y
+        mmText.Position.dX = pt.X
+        mmText.Position.dY = pt.Y
         ' Height and orientation are stored as Shorts multiplied by 10.
-        s3.iHgt = Int(dHgt * 10)
-        s3.iOrien = asDegs(dOrien) * 10
-        s3.write(_sw)
+        mmText.iHgt = Int(dHgt * 10)
+        mmText.iOrien = asDegs(dOrien) * 10
+        mmText.write(_sw)
         ' ASCII encoding turns any non-ASCII character into '?'.
         Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(strText)
         _sw.Write(bytes)
 
-        If dpttext.dX < s1.mmMin.dX Then s1.mmMin.dX = dpttext.dX
-        If dpttext.dY < s1.mmMin.dY Then s1.mmMin.dY = dpttext.dY
-        If dpttext.dX > s1.mmMax.dX Then s1.mmMax.dX = dpttext.dX
-        If dpttext.dY > s1.mmMax.dY Then s1.mmMax.dY = dpttext.dY
+        If dpttext.dX < mmHeader.mmMin.dX Then mmHeader.mmMin.dX = dpttext.dX
+        If dpttext.dY < mmHeader.mmMin.dY Then mmHeader.mmMin.dY = dpttext.dY
+        If dpttext.dX > mmHeader.mmMax.dX Then mmHeader.mmMax.dX = dpttext.dX
+        If dpttext.dY > mmHeader.mmMax.dY Then mmHeader.mmMax.dY = dpttext.dY
         ' The updated extent overwrites the header at offset 0, and writing then resumes at the
         ' end.
         Dim imext As Long = _sw.BaseStream.Length
         _sw.Seek(0, SeekOrigin.Begin)
-        s1.write(_sw)
+        mmHeader.write(_sw)
         _sw.Seek(imext, SeekOrigin.Begin)
     End Sub
 
@@ -339,7 +339,7 @@ Public Class JFLtoGRP
     Private Function mmWritePolyline(pts As List(Of dPT3d), sStyleValue As String, bClose As Boolean) As Long
         Dim i1 As Integer
         Dim c1 As New cpt2d
-        Dim s1 As New mmFileHeader
+        Dim mmHeader As New mmFileHeader
         ' The repeated first point is added before CalcCentre, so it is counted twice in the mean.
         If bClose Then pts.Add(pts.First) ' connect end points
         Dim mdSize As Double = 0
@@ -347,37 +347,35 @@ Public Class JFLtoGRP
         OpenNewOutputFile(dcPt, "L", , mdSize)
         Dim currpos As Long = _sw.BaseStream.Position
         _br.BaseStream.Position = 0
-        s1.read(_br)
+        mmHeader.read(_br)
         _sw.Seek(currpos, SeekOrigin.Begin)
 
-        Dim s2 As New mmEntityHeader
-        s2.ID1 = 0
-        s2.ID2 = _iEntNumber
-        s2.ilen = 0
-        s2.inxFeatureCode = 0
-        s2.inxTheme = &HFF
-        s2.inxMake = 2
+        Dim mmEntity As New mmEntityHeader
+        mmEntity.ID1 = 0
+        mmEntity.ID2 = _iEntNumber
+        mmEntity.ilen = 0
+        mmEntity.inxFeatureCode = 0
+        mmEntity.inxTheme = &HFF
+        mmEntity.inxMake = 2
         If sStyleValue <> "" Then
-            s2.inxMake = FindStyleInx(sStyleValue)
+            mmEntity.inxMake = FindStyleInx(sStyleValue)
         End If
-        s2.mmEntityType = 2
-        s2.write(_sw)
+        mmEntity.mmEntityType = 2
+        mmEntity.write(_sw)
         ' NumNodes is a Short, so lists above 32000 points are thinned first.
         If pts.Count > 32000 Then GeneraliseNodeList(pts)
 
-        Dim s3 As New mmLine_type
-        Dim currmax As Long
+        Dim mmLine As New mmLine_type
         Dim ref_bytes As Integer
-        s3.NumNodes = pts.Count
+        mmLine.NumNodes = pts.Count
         ' Writes here always go to the end of the file, so the current length is the offset of the
         ' NumNodes field.
         ref_bytes = _sw.BaseStream.Length
-        s3.write(_sw)
-        currmax = s3.NumNodes
+        mmLine.write(_sw)
 
-        ' A For bound is evaluated once. Raising s3.NumNodes inside the loop adds no iterations;
+        ' A For bound is evaluated once. Raising mmLine.NumNodes inside the loop adds no iterations;
         ' it only changes the stored count.
-        For i1 = 0 To s3.NumNodes - 1
+        For i1 = 0 To mmLine.NumNodes - 1
             'First node is full-sized
 
             If i1 = 0 Then
@@ -422,7 +420,7 @@ Public Class JFLtoGRP
                     cptOld.dY = pts(i1 - 1).Y
                     ' Counting starts from the running node total, so the count also includes
                     ' chunks added for earlier long segments.
-                    Dim iRoundAbout As Long = s3.NumNodes
+                    Dim iNodeCount As Long = mmLine.NumNodes
                     ' Continuing the example, dX falls from 1000 to 680, 360 and then 40. Three
                     ' chunks are written, and the last 40 goes into the final delta below.
                     Do While Math.Abs(dFullDX) > 320 Or Math.Abs(dFullDY) > 320
@@ -435,7 +433,7 @@ Public Class JFLtoGRP
                         cptOld.dY = cptNew.dY
                         dFullDX -= lFullDX
                         dFullDY -= lFullDY
-                        iRoundAbout += 1
+                        iNodeCount += 1
                     Loop
 
                     ' The final delta is measured from the last chunk end to the true point. This
@@ -445,24 +443,24 @@ Public Class JFLtoGRP
                     c1.write(_sw)
                     ' NumNodes is rewritten in place at the offset saved before it was first
                     ' written. The writer then returns to the end of the file.
-                    s3.NumNodes = iRoundAbout
+                    mmLine.NumNodes = iNodeCount
                     Dim fin_bytes As Integer = _sw.BaseStream.Length
                     _sw.Seek(ref_bytes, SeekOrigin.Begin)
-                    s3.write(_sw)
+                    mmLine.write(_sw)
                     _sw.Seek(fin_bytes, SeekOrigin.Begin)
 
                 End If
             End If
 
-            If pts(i1).X < s1.mmMin.dX Then s1.mmMin.dX = pts(i1).X
-            If pts(i1).Y < s1.mmMin.dY Then s1.mmMin.dY = pts(i1).Y
-            If pts(i1).X > s1.mmMax.dX Then s1.mmMax.dX = pts(i1).X
-            If pts(i1).Y > s1.mmMax.dY Then s1.mmMax.dY = pts(i1).Y
+            If pts(i1).X < mmHeader.mmMin.dX Then mmHeader.mmMin.dX = pts(i1).X
+            If pts(i1).Y < mmHeader.mmMin.dY Then mmHeader.mmMin.dY = pts(i1).Y
+            If pts(i1).X > mmHeader.mmMax.dX Then mmHeader.mmMax.dX = pts(i1).X
+            If pts(i1).Y > mmHeader.mmMax.dY Then mmHeader.mmMax.dY = pts(i1).Y
 
         Next
         Dim imext As Long = _sw.BaseStream.Length
         _sw.Seek(0, SeekOrigin.Begin)
-        s1.write(_sw)
+        mmHeader.write(_sw)
         _sw.Seek(imext, SeekOrigin.Begin)
     End Function
 
@@ -509,7 +507,6 @@ Public Class JFLtoGRP
     End Sub
 
     Public Sub ReBuildMMGroup(sGRP As String)
-        Dim iEntCount As Integer = 0
         Dim fltyp As Integer
 
         Dim sFolder As String = Path.GetDirectoryName(sGRP)
@@ -518,8 +515,8 @@ Public Class JFLtoGRP
 
         ' Three passes put all area files in the group first, then lines, then texts.
         For fltyp = 1 To 3
-            Dim patterns() As String = Directory.GetFiles(sFolder)
-            For Each s1 As String In patterns
+            Dim files() As String = Directory.GetFiles(sFolder)
+            For Each s1 As String In files
 
                 Dim sUpper As String = s1.ToUpper()
 
@@ -531,11 +528,10 @@ Public Class JFLtoGRP
                     mm.read(br1)
                     br1.Close()
                     fin1.Close()
-                    ' Files whose header max X is -1 are counted but left out of the group.
+                    ' Files whose header max X is -1 are left out of the group.
                     If mm.mmMax.dX <> -1 Then
                         AddGROUPInfo(sGRP, Path.GetFileName(s1), mm.mmMin.dX, mm.mmMin.dY, mm.mmMax.dX, mm.mmMax.dY, 5)
                     End If
-                    iEntCount += 1
                 End If
             Next
         Next
@@ -617,7 +613,7 @@ Public Class JFLtoGRP
         _sAttribFields = ""
         _sAnnoFields = ""
         _bSplitIntoFolders = False
-        _sStyleValuse.Clear()
+        _sStyleValues.Clear()
         _sAnnoHeight = ""
         DEFCELLSIZE = 200
         ' The COL file is deleted first, so a missing style file leaves none.
@@ -651,10 +647,10 @@ Public Class JFLtoGRP
             ' "Default".
             If s1.Contains("<Default>") Then s1 = s1.Replace("<Default>", "Default")
             s2 = ExtractJSONfield("GRID", s1)
-            ' Grid entries with an empty colour are ignored, which keeps _sStyleValuse and the COL
+            ' Grid entries with an empty colour are ignored, which keeps _sStyleValues and the COL
             ' lines in the same order.
             If s2 <> "" And getCSVField(1, s2, ",") <> "" Then
-                _sStyleValuse.Add(getCSVField(0, s2, ","))
+                _sStyleValues.Add(getCSVField(0, s2, ","))
                 sColData &= BuildRedrawStyleEntry(s2) & Environment.NewLine
             End If
         Next
@@ -725,11 +721,11 @@ Public Class JFLtoGRP
     ''' radians. At 0 the point moves down by dHgt.
     ''' </summary>
     Private Function NewLineCalc(iLineJumps As Integer, dOrigPt As dPT3d, dHgt As Double, dRot As Double)
-        Dim iXOffset As Double = -1 * Math.Sin(dRot) * dHgt
-        Dim iYOffset As Double = Math.Cos(dRot) * dHgt
+        Dim dXOffset As Double = -1 * Math.Sin(dRot) * dHgt
+        Dim dYOffset As Double = Math.Cos(dRot) * dHgt
         Dim ncp As dPT3d = dOrigPt
-        ncp.X -= iXOffset
-        ncp.Y -= iYOffset
+        ncp.X -= dXOffset
+        ncp.Y -= dYOffset
         Return ncp
     End Function
 
@@ -746,8 +742,8 @@ Public Class JFLtoGRP
 
     Public Function GetBagContentFileCount(strBAGFile As String) As Integer
         Dim iCount As Integer = 0
-        Dim patterns() As String = Directory.GetFiles(Path.GetDirectoryName(strBAGFile), "*.*")
-        For Each s1 As String In patterns
+        Dim files() As String = Directory.GetFiles(Path.GetDirectoryName(strBAGFile), "*.*")
+        For Each s1 As String In files
             If isBagContent(s1) Then iCount += 1
         Next
         Return iCount
@@ -867,13 +863,12 @@ Public Class JFLtoGRP
         For i1 As Long = 0 To iFileCount - 1
             nextHEADER.filename = ""
             nextHEADER.write(bw1)
-            Dim inext As Integer = bw1.BaseStream.Length
         Next
 
         iFiles = 0
 
-        Dim patterns() As String = Directory.GetFiles(Path.GetDirectoryName(strBAGFile), "*.*")
-        For Each s1 As String In patterns
+        Dim files() As String = Directory.GetFiles(Path.GetDirectoryName(strBAGFile), "*.*")
+        For Each s1 As String In files
             If isBagContent(s1) Then
 
                 Dim fin1 As New FileStream(s1, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
@@ -934,7 +929,6 @@ Public Class JFLtoGRP
         Dim lTotFilebytes As Integer = GetFileLength(sJFL)
         Dim lFilePos As Integer
         Dim finJFL As New StreamReader(sJFL)
-        Dim bMoreToOutput As Boolean = False
         Try
             While True
                 Dim inS As String = finJFL.ReadLine()
@@ -946,7 +940,6 @@ Public Class JFLtoGRP
                 Dim sClass As String = ExtractJSONfield("_CLASS", inS)
                 Dim sGeom As String = ExtractJSONfield("_GEOM", inS)
 
-                bMoreToOutput = False
                 If Not sGeom = "" And Not sClass = "" Then
                     If sGeom.StartsWith("POLYGON") Then
                         Dim pts = New List(Of dPT3d)
@@ -1047,7 +1040,6 @@ Public Class JFLtoGRP
                 End If
 
                 FireProgress(lFilePos, lTotFilebytes)
-                bMoreToOutput = True
             End While
         Finally
             ' The last tile stays open until here. It must be closed before ReBuildMMGroup reads the
@@ -1077,11 +1069,11 @@ Public Class JFLtoGRP
             ReBuildMMGroup(sGRP)
             CreateGroupBag(Path.ChangeExtension(sGRP, ".BAG"), True)
         Else
-            Dim patterns() As String = Directory.GetDirectories(Path.GetDirectoryName(sGRP))
-            For Each s0 In patterns
-                Dim sGRuP As String = s0 & "\" & Path.GetFileName(s0) & ".GRP"
-                ReBuildMMGroup(sGRuP)
-                CreateGroupBag(Path.ChangeExtension(sGRuP, ".BAG"), True)
+            Dim folders() As String = Directory.GetDirectories(Path.GetDirectoryName(sGRP))
+            For Each s0 In folders
+                Dim sFolderGRP As String = s0 & "\" & Path.GetFileName(s0) & ".GRP"
+                ReBuildMMGroup(sFolderGRP)
+                CreateGroupBag(Path.ChangeExtension(sFolderGRP, ".BAG"), True)
             Next
         End If
     End Sub
@@ -1093,16 +1085,16 @@ Public Class JFLtoGRP
     Public Function ReBuildMMGroupOfGroups(sFolder As String) As String
         sFolder = sFolder & "\" & Path.GetFileName(sFolder) & ".GRP"
         DeleteFile(sFolder)
-        Dim patterns() As String = Directory.GetDirectories(Path.GetDirectoryName(sFolder))
-        For Each s0 In patterns
-            Dim sGRuP As String = s0 & "\" & Path.GetFileName(s0) & ".GRP"
-            If System.IO.File.Exists(sGRuP) Then
-                Dim fin1 As FileStream = New FileStream(sGRuP, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+        Dim folders() As String = Directory.GetDirectories(Path.GetDirectoryName(sFolder))
+        For Each s0 In folders
+            Dim sFolderGRP As String = s0 & "\" & Path.GetFileName(s0) & ".GRP"
+            If System.IO.File.Exists(sFolderGRP) Then
+                Dim fin1 As FileStream = New FileStream(sFolderGRP, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Dim br1 As BinaryReader = New BinaryReader(fin1)
-                Dim v2 As New pmpGroup(br1)
+                Dim grpHeader As New pmpGroup(br1)
                 br1.Close()
                 fin1.Close()
-                AddGROUPInfo(sFolder, Path.GetFileName(sGRuP), v2.dptMin.dX, v2.dptMin.dY, v2.dptMax.dX, v2.dptMax.dY, 6)
+                AddGROUPInfo(sFolder, Path.GetFileName(sFolderGRP), grpHeader.dptMin.dX, grpHeader.dptMin.dY, grpHeader.dptMax.dX, grpHeader.dptMax.dY, 6)
             End If
         Next
         Return sFolder
