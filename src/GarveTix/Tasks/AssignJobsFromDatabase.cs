@@ -53,7 +53,7 @@ namespace GarveTix.Tasks
             try
             {
 
-                string guid = Guid.NewGuid().ToString().Substring(1, 6).ToString();
+                string guid = Guid.NewGuid().ToString().Substring(1, 6);
                 string newFile = ConfigurationManager.AppSettings["MasterConsolePath"] + @"Tordavel Daldarix\Assignments\" + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".csv";
 
                 SQLServerHandler s = new SQLServerHandler();

@@ -90,11 +90,7 @@ namespace GarveTix.Tasks
                 {
 
                     DateTime LastImported = new DateTime();
-                    var dateTimeString = LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
-
                     Thread.CurrentThread.CurrentCulture = new CultureInfo("en-GB");
-
-                    var dateTimeStringAPI = LastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
 
                     Directory.CreateDirectory(exportFolder);
 
@@ -143,7 +139,7 @@ namespace GarveTix.Tasks
 
                                 Directory.CreateDirectory(exportFolder);
 
-                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData);
 
 
                                 foreach (var asset in geoJsonObject)
@@ -152,14 +148,11 @@ namespace GarveTix.Tasks
 
 
                                     String uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
-                                    var fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueFileGUID + ".csv"; ;
+                                    var fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueFileGUID + ".csv";
 
                                     WriteHeaders(fileName, geoJsonObject.First);
 
 
-
-
-                                    Dictionary<string, object> dict = new Dictionary<string, object>();
 
 
                                     var jsonLine = "";
@@ -167,7 +160,6 @@ namespace GarveTix.Tasks
                                     var foid = asset["foid"].ToString();
 
 
-                                    var jsonProperties = asset.Children<JProperty>();
                                     JObject customData = new JObject();
 
 
@@ -238,7 +230,6 @@ namespace GarveTix.Tasks
                 }
                 catch (Exception ex)
                 {
-                    Exception myException = ex;
                     Log.Error("Error " + ex);
                 }
 
@@ -249,7 +240,6 @@ namespace GarveTix.Tasks
 
             {
                 stopWatch.Stop();
-                TimeSpan s = stopWatch.Elapsed;
                 Log.Info("  Completed the process in " + stopWatch.Elapsed.ToString());
             }
 

@@ -162,7 +162,6 @@ namespace GarveTix.Tasks
 
                     System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
                     var client2 = new System.Net.Http.HttpClient();
-                    var handler2 = new System.Net.Http.HttpClientHandler();
                     System.Net.Http.HttpResponseMessage response = client2.PostAsync(new Uri(portalUrl), formData).Result;
 
                     var r2 = response.Content.ReadAsStringAsync();

@@ -100,7 +100,7 @@ namespace GarveTix.Tasks
                             if (jsonData != "")
                             {
 
-                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData);
 
 
                                 foreach (var asset in geoJsonObject)
@@ -108,9 +108,6 @@ namespace GarveTix.Tasks
 
 
                                     Dictionary<string, object> dict = new Dictionary<string, object>();
-
-
-                                    var jsonProperties = asset.Children<JProperty>();
 
 
                                     foreach (var prop in asset.Children<JProperty>())
@@ -190,7 +187,7 @@ namespace GarveTix.Tasks
 
 
                                         var command = schema.ColumnsAsInsert(dict);
-                                        var id = sqlServer.ExecuteSQLReturnId(command);
+                                        sqlServer.ExecuteSQLReturnId(command);
 
                                     }
                                     else
@@ -201,7 +198,7 @@ namespace GarveTix.Tasks
                                         dict.Add("id", foundRow);
 
                                         var command = schema.ColumnsAsUpdate(dict);
-                                        var id = sqlServer.ExecuteSQLReturnId(command);
+                                        sqlServer.ExecuteSQLReturnId(command);
 
                                     }
 
@@ -224,7 +221,6 @@ namespace GarveTix.Tasks
                 }
                 catch (Exception ex)
                 {
-                    Exception myException = ex;
                     Log.Error("Error " + ex);
                 }
 
@@ -235,7 +231,6 @@ namespace GarveTix.Tasks
 
             {
                 stopWatch.Stop();
-                TimeSpan s = stopWatch.Elapsed;
                 Log.Info("Completed the process in " + stopWatch.Elapsed.ToString());
             }
 

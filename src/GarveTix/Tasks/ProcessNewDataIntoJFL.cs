@@ -182,7 +182,7 @@ namespace GarveTix.Tasks
 
                                 Directory.CreateDirectory(exportFolder);
 
-                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                                JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData);
 
 
                                 foreach (var asset in geoJsonObject)
@@ -192,21 +192,17 @@ namespace GarveTix.Tasks
 
 
                                     String uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
-                                    var fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueFileGUID + ".jfl"; ;
-
-                                    Dictionary<string, object> dict = new Dictionary<string, object>();
+                                    var fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueFileGUID + ".jfl";
 
                                     string jsonExtras = "";
                                     var customData = (JObject)JsonConvert.DeserializeObject(asset["json"].ToString());
 
                                     foreach (var item in customData)
                                     {
-                                        jsonExtras = jsonExtras + item.Key.ToString() + ":\"" + item.Value.ToString() + "\",";
+                                        jsonExtras = jsonExtras + item.Key + ":\"" + item.Value.ToString() + "\",";
                                     }
 
-                                    var jsonLine = "";
-
-                                    jsonLine = (string.Format("{{_CLASS:\"{0}\",_FOID:\"{1}\",_GEOM:\"{2}\",{3}}}", asset["featclass"]
+                                    var jsonLine = (string.Format("{{_CLASS:\"{0}\",_FOID:\"{1}\",_GEOM:\"{2}\",{3}}}", asset["featclass"]
                                                    , asset["foid"]
                                                   , asset["geom"]
                                                   , jsonExtras.TrimEnd(',')
@@ -242,7 +238,6 @@ namespace GarveTix.Tasks
                 }
                 catch (Exception ex)
                 {
-                    Exception myException = ex;
                     Log.Error("Error " + ex);
                 }
 
@@ -253,7 +248,6 @@ namespace GarveTix.Tasks
 
             {
                 stopWatch.Stop();
-                TimeSpan s = stopWatch.Elapsed;
                 Log.Info("  Completed the process in " + stopWatch.Elapsed.ToString());
 
             }

@@ -82,7 +82,7 @@ namespace GarveTix.Tasks
                         {
                             //create the export directory
                             Directory.CreateDirectory(exportFolder);
-                            JArray imagefeatures = (JArray)JsonConvert.DeserializeObject(features.ToString());
+                            JArray imagefeatures = (JArray)JsonConvert.DeserializeObject(features);
                             foreach (var item in imagefeatures)
                             {
                                 Log.Info("Processing foid " + item["foid"] + " into JSON");

@@ -99,16 +99,14 @@ namespace GarveTix.Tasks
                         {
                             Directory.CreateDirectory(exportFolder);
 
-                            JArray a = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            JArray a = (JArray)JsonConvert.DeserializeObject(jsonData);
 
                             foreach (JToken asset in a)
                             {
                                 Log.Info("Processing foid " + asset["foid"]?.ToString() + " into JFL");
-                                string guid = Guid.NewGuid().ToString().Substring(1, 6).ToString();
+                                string guid = Guid.NewGuid().ToString().Substring(1, 6);
                                 string newJFLFile = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".jfl";
 
-                                //Create our dictionary items
-                                Dictionary<string, object> items = new Dictionary<string, object>();
                                 string sItems = "";
 
                                 JObject json = (JObject)JsonConvert.DeserializeObject(asset["json"].ToString());
