@@ -62,12 +62,12 @@ namespace GarveTix.Tasks
                         var company = ConfigurationManager.AppSettings["Company"];
                         Log.Info("Creating jfl in memory");
                         Log.Info("Creating jfl header");
-                        string baseJfLFile = CreateHeader(company);
+                        string jflText = CreateHeader(company);
                         Log.Info("Finished creating jfl header");
                         Log.Info("Creating jfl assets");
                         foreach (var item in (JToken)retobject)
                         {
-                            baseJfLFile += CreateAsset(item);
+                            jflText += CreateAsset(item);
                         }
                         Log.Info("Finished creating jfl assets");
                         Log.Info("Finished creating jfl in memory");
@@ -77,16 +77,16 @@ namespace GarveTix.Tasks
 
                         // The GUID fragment keeps file names apart when several queries finish in
                         // the same millisecond.
-                        var auotGenerated = Guid.NewGuid().ToString().Substring(1, 6);
-                        var filename = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + auotGenerated + ".jfl";
+                        var uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
+                        var filename = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueFileGUID + ".jfl";
                         Directory.CreateDirectory(outputdirectory);
-                        File.WriteAllText(outputdirectory + filename, baseJfLFile);
+                        File.WriteAllText(outputdirectory + filename, jflText);
                         Log.Info("Finished Creating jfl file");
 
                         Log.Info("Uploading jfl file");
 
                         // The uploaded copy is UTF-8, as the local file is.
-                        var data = Encoding.UTF8.GetBytes(baseJfLFile);
+                        var data = Encoding.UTF8.GetBytes(jflText);
                         WebClient client = new WebClient();
 
                         NameValueCollection putdata = new NameValueCollection();

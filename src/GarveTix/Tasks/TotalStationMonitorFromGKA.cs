@@ -65,68 +65,68 @@ namespace GarveTix.Tasks
                                     {
                                         continue;
                                     }
-                                    var progress = line.Split(',');
+                                    var fields = line.Split(',');
                                     // The type of each line is told only by its number of
                                     // comma-separated fields: 15 means a header line and 32 means a
                                     // reading. Lines of any other length are silently ignored.
-                                    if (progress.Count() == 15)
+                                    if (fields.Count() == 15)
                                     {
                                         // A later 15-field line overwrites the header values. Only the
                                         // last header line in a file is kept.
-                                        gkdHeader.StationId = int.Parse(progress[0]);
-                                        gkdHeader.StationName = progress[1];
+                                        gkdHeader.StationId = int.Parse(fields[0]);
+                                        gkdHeader.StationName = fields[1];
                                         // These parse calls use the current culture. A malformed or
                                         // blank field throws, which ends this file only: it stays in
                                         // the folder and the next file is read.
-                                        gkdHeader.GPSWeeks = double.Parse(progress[2]);
-                                        gkdHeader.GPSDays = double.Parse(progress[3]);
-                                        gkdHeader.GPSSeconds = double.Parse(progress[4]);
-                                        gkdHeader.Unknown5 = decimal.Parse(progress[5]);
-                                        gkdHeader.Face = int.Parse(progress[6]);
-                                        gkdHeader.SD = decimal.Parse(progress[7]);
-                                        gkdHeader.DSD = decimal.Parse(progress[8]);
-                                        gkdHeader.Unknown9 = decimal.Parse(progress[9]);
-                                        gkdHeader.HA = decimal.Parse(progress[10]);
-                                        gkdHeader.DHA = decimal.Parse(progress[11]);
-                                        gkdHeader.VA = decimal.Parse(progress[12]);
-                                        gkdHeader.DVA = decimal.Parse(progress[13]);
-                                        gkdHeader.Unknown14 = decimal.Parse(progress[14]);
+                                        gkdHeader.GPSWeeks = double.Parse(fields[2]);
+                                        gkdHeader.GPSDays = double.Parse(fields[3]);
+                                        gkdHeader.GPSSeconds = double.Parse(fields[4]);
+                                        gkdHeader.Unknown5 = decimal.Parse(fields[5]);
+                                        gkdHeader.Face = int.Parse(fields[6]);
+                                        gkdHeader.SD = decimal.Parse(fields[7]);
+                                        gkdHeader.DSD = decimal.Parse(fields[8]);
+                                        gkdHeader.Unknown9 = decimal.Parse(fields[9]);
+                                        gkdHeader.HA = decimal.Parse(fields[10]);
+                                        gkdHeader.DHA = decimal.Parse(fields[11]);
+                                        gkdHeader.VA = decimal.Parse(fields[12]);
+                                        gkdHeader.DVA = decimal.Parse(fields[13]);
+                                        gkdHeader.Unknown14 = decimal.Parse(fields[14]);
                                     }
-                                    else if (progress.Count() == 32)
+                                    else if (fields.Count() == 32)
                                     {
                                         var gkdReading = new GKAReading();
-                                        gkdReading.StationId = int.Parse(progress[0]);
-                                        gkdReading.StationName = progress[1];
-                                        gkdReading.GPSWeeks = double.Parse(progress[2]);
-                                        gkdReading.GPSDays = double.Parse(progress[3]);
-                                        gkdReading.GPSSeconds = double.Parse(progress[4]);
-                                        gkdReading.Unknown5 = decimal.Parse(progress[5]);
-                                        gkdReading.Face = int.Parse(progress[6]);
-                                        gkdReading.SD = decimal.Parse(progress[7]);
-                                        gkdReading.DSD = decimal.Parse(progress[8]);
-                                        gkdReading.Unknown9 = decimal.Parse(progress[9]);
-                                        gkdReading.HA = decimal.Parse(progress[10]);
-                                        gkdReading.DHA = decimal.Parse(progress[11]);
-                                        gkdReading.VA = decimal.Parse(progress[12]);
-                                        gkdReading.DVA = decimal.Parse(progress[13]);
-                                        gkdReading.Unknown14 = decimal.Parse(progress[14]);
-                                        gkdReading.Unknown15 = decimal.Parse(progress[15]);
-                                        gkdReading.Unknown16 = decimal.Parse(progress[16]);
-                                        gkdReading.Unknown17 = decimal.Parse(progress[17]);
-                                        gkdReading.Unknown18 = decimal.Parse(progress[18]);
-                                        gkdReading.X = decimal.Parse(progress[19]);
-                                        gkdReading.Y = decimal.Parse(progress[20]);
-                                        gkdReading.Z = decimal.Parse(progress[21]);
-                                        gkdReading.DE = decimal.Parse(progress[22]);
-                                        gkdReading.DN = decimal.Parse(progress[23]);
-                                        gkdReading.Unknown24 = decimal.Parse(progress[24]);
-                                        gkdReading.Unknown25 = decimal.Parse(progress[25]);
-                                        gkdReading.Unknown26 = decimal.Parse(progress[26]);
-                                        gkdReading.Unknown27 = progress[27];
-                                        gkdReading.Unknown28 = decimal.Parse(progress[28]);
-                                        gkdReading.Unknown29 = progress[29];
-                                        gkdReading.Unknown30 = progress[30];
-                                        gkdReading.Unknown31 = decimal.Parse(progress[31]);
+                                        gkdReading.StationId = int.Parse(fields[0]);
+                                        gkdReading.StationName = fields[1];
+                                        gkdReading.GPSWeeks = double.Parse(fields[2]);
+                                        gkdReading.GPSDays = double.Parse(fields[3]);
+                                        gkdReading.GPSSeconds = double.Parse(fields[4]);
+                                        gkdReading.Unknown5 = decimal.Parse(fields[5]);
+                                        gkdReading.Face = int.Parse(fields[6]);
+                                        gkdReading.SD = decimal.Parse(fields[7]);
+                                        gkdReading.DSD = decimal.Parse(fields[8]);
+                                        gkdReading.Unknown9 = decimal.Parse(fields[9]);
+                                        gkdReading.HA = decimal.Parse(fields[10]);
+                                        gkdReading.DHA = decimal.Parse(fields[11]);
+                                        gkdReading.VA = decimal.Parse(fields[12]);
+                                        gkdReading.DVA = decimal.Parse(fields[13]);
+                                        gkdReading.Unknown14 = decimal.Parse(fields[14]);
+                                        gkdReading.Unknown15 = decimal.Parse(fields[15]);
+                                        gkdReading.Unknown16 = decimal.Parse(fields[16]);
+                                        gkdReading.Unknown17 = decimal.Parse(fields[17]);
+                                        gkdReading.Unknown18 = decimal.Parse(fields[18]);
+                                        gkdReading.X = decimal.Parse(fields[19]);
+                                        gkdReading.Y = decimal.Parse(fields[20]);
+                                        gkdReading.Z = decimal.Parse(fields[21]);
+                                        gkdReading.DE = decimal.Parse(fields[22]);
+                                        gkdReading.DN = decimal.Parse(fields[23]);
+                                        gkdReading.Unknown24 = decimal.Parse(fields[24]);
+                                        gkdReading.Unknown25 = decimal.Parse(fields[25]);
+                                        gkdReading.Unknown26 = decimal.Parse(fields[26]);
+                                        gkdReading.Unknown27 = fields[27];
+                                        gkdReading.Unknown28 = decimal.Parse(fields[28]);
+                                        gkdReading.Unknown29 = fields[29];
+                                        gkdReading.Unknown30 = fields[30];
+                                        gkdReading.Unknown31 = decimal.Parse(fields[31]);
 
                                         // Every 32-field reading is kept, whatever its face value.
                                         // Face filtering happens later, in CreateAsset.
@@ -138,7 +138,7 @@ namespace GarveTix.Tasks
                             var company = ConfigurationManager.AppSettings["Company"];
                             Log.Info("Creating jfl in memory");
                             Log.Info("Creating jfl header");
-                            string baseJfLFile = CreateHeader(company);
+                            string jflText = CreateHeader(company);
                             Log.Info("Finished creating jfl header");
                             Log.Info("Creating jfl assets");
                             // One asset is made for each distinct station name. A station with no
@@ -146,7 +146,7 @@ namespace GarveTix.Tasks
                             var stations = gkdHeader.Readings.Select(x => x.StationName).Distinct().ToList();
                             foreach (var station in stations)
                             {
-                                baseJfLFile += CreateAsset(gkdHeader, station);
+                                jflText += CreateAsset(gkdHeader, station);
                             }
                             Log.Info("Finished creating jfl assets");
                             Log.Info("Finished creating jfl in memory");
@@ -156,11 +156,11 @@ namespace GarveTix.Tasks
 
                             // Six characters from the start of a GUID are added to the timestamp, so
                             // two files written in the same millisecond still get different names.
-                            var auotGenerated = Guid.NewGuid().ToString().Substring(1, 6);
-                            var filename = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + auotGenerated + ".jfl";
+                            var uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
+                            var filename = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueFileGUID + ".jfl";
                             Directory.CreateDirectory(outputdirectory);
                             // The source .gka file then moves to Completed, so it is read once.
-                            File.WriteAllText(outputdirectory + filename, baseJfLFile);
+                            File.WriteAllText(outputdirectory + filename, jflText);
                             Directory.CreateDirectory(gkdFolder + "Completed");
                             if (File.Exists(gkdFolder + "Completed\\" + file)) File.Delete(gkdFolder + "Completed\\" + file);
                             File.Move(gkdFolder + file, gkdFolder + "Completed\\" + file);
@@ -224,7 +224,7 @@ namespace GarveTix.Tasks
                     var averagex = readings.Average(x => x.X);
                     var averagey = readings.Average(x => x.Y);
                     var averagez = readings.Average(x => x.Z);
-                    var averagedh = readings.Average(x => x.DE);
+                    var averagede = readings.Average(x => x.DE);
                     var averagedn = readings.Average(x => x.DN);
                     var firstreading = readings.FirstOrDefault();
                     var lastreading = readings.LastOrDefault();
@@ -240,7 +240,7 @@ namespace GarveTix.Tasks
                    lastreading.StationId,
                    lastreading.StationName,
                    lastreading.Face,
-                   averagedh,
+                   averagede,
                    averagedn,
                    averagex,
                    averagey,
