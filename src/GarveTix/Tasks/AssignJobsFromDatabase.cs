@@ -13,7 +13,7 @@ using Tasks.Base;
 
 namespace GarveTix.Tasks
 {
-    public class AssignJobsFromDatabase : global::Tasks.Base.TaskBase
+    public class AssignJobsFromDatabase : TaskBase
     {
         #region Variables
         private readonly string integrationServer = System.Configuration.ConfigurationManager.AppSettings["IntegrationServer"];
@@ -34,13 +34,13 @@ namespace GarveTix.Tasks
 
         private async Task<bool> UploadJobs(string file)
         {            
-            FileHandler.FileUploader f = new FileUploader();
+            FileUploader uploader = new FileUploader();
 
-            f.Company = company;
-            f.File = file;
-            f.Host = ConfigSettings.GetSetting("PortalServer", "https://portal.example") + "/tracker/uploadfile";            
+            uploader.Company = company;
+            uploader.File = file;
+            uploader.Host = ConfigSettings.GetSetting("PortalServer", "https://portal.example") + "/tracker/uploadfile";            
 
-            return await f.SendFile();
+            return await uploader.SendFile();
         }
 
         public override void Execute()
@@ -56,10 +56,10 @@ namespace GarveTix.Tasks
                 string guid = Guid.NewGuid().ToString().Substring(1, 6);
                 string newFile = ConfigurationManager.AppSettings["MasterConsolePath"] + @"Tordavel Daldarix\Assignments\" + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".csv";
 
-                SQLServerHandler s = new SQLServerHandler();
-                s.ConnectionString = intergrationDatabase;
+                SQLServerHandler sqlServer = new SQLServerHandler();
+                sqlServer.ConnectionString = intergrationDatabase;
 
-                bool bOK = s.OutputToCSV("", "NewMeterReading", company, newFile);
+                bool bOK = sqlServer.OutputToCSV("", "NewMeterReading", company, newFile);
                 if (bOK == true)
                 {
                     var uploadTask = UploadJobs(newFile);
@@ -68,7 +68,7 @@ namespace GarveTix.Tasks
                     if (uploadTask.Result)
                     {
                         Log.Info("CSV file uploaded successfully.");
-                        s.UpdateSched("", "NewMeterReading");
+                        sqlServer.UpdateSched("", "NewMeterReading");
                     }
                     else
                     {

@@ -13,7 +13,7 @@ using Tasks.Base;
 
 namespace GarveTix.Tasks
 {
-    public class ProcessNewDataIntoConsole : global::Tasks.Base.TaskBase
+    public class ProcessNewDataIntoConsole : TaskBase
     {
         #region Variables
         private readonly string integrationServer = System.Configuration.ConfigurationManager.AppSettings["IntegrationServer"];
@@ -77,8 +77,8 @@ namespace GarveTix.Tasks
 
         private bool UpdateConsoleConfigFiles()
         {
-            string params1 = $"/api/getconsoleconfig?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}";            
-            string fullURL = integrationServer + params1;
+            string apiCall = $"/api/getconsoleconfig?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}";            
+            string apiAddress = integrationServer + apiCall;
 
             string tmpFile = exportFolder + @"\ConsoleConfigs.zip";
             
@@ -86,7 +86,7 @@ namespace GarveTix.Tasks
 
             try
             {
-                WebRequest request = System.Net.WebRequest.Create(fullURL);                
+                WebRequest request = System.Net.WebRequest.Create(apiAddress);                
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
 
                 request.Method = "POST";
@@ -161,12 +161,12 @@ namespace GarveTix.Tasks
                         formData.Add(new StringContent(keyValuePair.Value), keyValuePair.Key);
 
                     System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12;
-                    var client2 = new System.Net.Http.HttpClient();
-                    System.Net.Http.HttpResponseMessage response = client2.PostAsync(new Uri(portalUrl), formData).Result;
+                    var client = new System.Net.Http.HttpClient();
+                    System.Net.Http.HttpResponseMessage response = client.PostAsync(new Uri(portalUrl), formData).Result;
 
-                    var r2 = response.Content.ReadAsStringAsync();
+                    var responseTask = response.Content.ReadAsStringAsync();
 
-                    if (r2.Result.Contains("\"success\":\"true\""))
+                    if (responseTask.Result.Contains("\"success\":\"true\""))
                         return true;
                 }
                 return false;
@@ -195,11 +195,9 @@ namespace GarveTix.Tasks
 
         private void ProcessAssignmentRequests()
         {
-            string iKCompany = company;
-
             DesktopExternalDataSource c = new DesktopExternalDataSource();
             c.SetDataSourceSetting("K-Integration", exportFolder);
-            c.SetDataSourceSetting("IntegrationCompany", iKCompany);
+            c.SetDataSourceSetting("IntegrationCompany", company);
 
             if (!Directory.Exists(_sAssignmentRequestFolder))
             {
@@ -215,23 +213,23 @@ namespace GarveTix.Tasks
                 string taskName = c.GetSetting("TASKNAME", file);
                 taskName = taskName.Replace("{TODAY}", DateTime.Now.ToString("ddMMM"));
 
-                string fileename = Path.GetDirectoryName(file) + @"\" + taskName + ".JFL";
+                string jflFile = Path.GetDirectoryName(file) + @"\" + taskName + ".JFL";
 
 
-                int iCount = c.CreateAssignmentFromRequest(file, fileename, user);
+                int iCount = c.CreateAssignmentFromRequest(file, jflFile, user);
 
                 Log.Info("    Sending " + iCount.ToString() + " to portal");
-                string sFolder = "MasterConsoleData/" + iKCompany + " Daldarix/TransferQueue/HTTPOutbox/" + user;
+                string sFolder = "MasterConsoleData/" + company + " Daldarix/TransferQueue/HTTPOutbox/" + user;
 
                 if (user == "SERVER")
                 {
                     sFolder = "Digitiser/BulkJflQueue";
                 }
 
-                if (UploadToKPortal(fileename, iKCompany, sFolder))
+                if (UploadToKPortal(jflFile, company, sFolder))
                 {
                     MoveToCompleted(file);
-                    MoveToCompleted(fileename);
+                    MoveToCompleted(jflFile);
                     Log.Info("  Assignment Complete");
 
 

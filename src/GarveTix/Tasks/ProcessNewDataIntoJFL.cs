@@ -66,7 +66,7 @@ namespace GarveTix.Tasks
             File.AppendAllText(fileName, header);
         }
 
-        private void ExtractphotosForDownload(JToken asset, String uniqueId, JObject jsonAttributes)
+        private void ExtractPhotosForDownload(JToken asset, String uniqueId, JObject jsonAttributes)
         {
             var download = ConfigSettings.GetSetting<bool>("DownloadImages", false);
             var Ignorecompany = false;
@@ -219,7 +219,7 @@ namespace GarveTix.Tasks
                                     }
 
 
-                                    ExtractphotosForDownload(asset, uniqueFileGUID, customData);
+                                    ExtractPhotosForDownload(asset, uniqueFileGUID, customData);
 
 
 

@@ -59,11 +59,11 @@ namespace GarveTix.Tasks
                     WebUtility.UrlEncode(featClass),
                     lastmodified.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                var connectionstring = integrationServer + getcommand;
+                var apiAddress = integrationServer + getcommand;
                 // Only the base address is logged, which keeps the credentials in the query string
                 // out of the log.
                 Log.Info("Attempting to connect to: " + integrationServer + "/api/getdata");
-                var httpWebRequest = WebRequest.Create(connectionstring);
+                var httpWebRequest = WebRequest.Create(apiAddress);
                 httpWebRequest.Method = WebRequestMethods.Http.Post;
                 httpWebRequest.ContentLength = 0;
                 var httpResponse = httpWebRequest.GetResponse();
@@ -82,22 +82,22 @@ namespace GarveTix.Tasks
                         {
                             //create the export directory
                             Directory.CreateDirectory(exportFolder);
-                            JArray imagefeatures = (JArray)JsonConvert.DeserializeObject(features);
-                            foreach (var item in imagefeatures)
+                            JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(features);
+                            foreach (var item in geoJsonObject)
                             {
                                 Log.Info("Processing foid " + item["foid"] + " into JSON");
-                                var auotGenerated = Guid.NewGuid().ToString().Substring(1, 6);
-                                var filename = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff")  + " - " + auotGenerated + ".json";
+                                var uniqueFileGUID = Guid.NewGuid().ToString().Substring(1, 6);
+                                var filename = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff")  + " - " + uniqueFileGUID + ".json";
                                 File.AppendAllText(filename, JsonConvert.SerializeObject(item));
                             }
                             //save the last one
-                            if (imagefeatures.Count > 0)
+                            if (geoJsonObject.Count > 0)
                             {
                                 // The timestamp is taken from the last element, which assumes the
                                 // server returns records in ascending modified order. If the next
                                 // request's start date is inclusive, that record can be fetched
                                 // again.
-                                DateTime lastimport = imagefeatures.LastOrDefault()["modified"].Value<DateTime>();
+                                DateTime lastimport = geoJsonObject.LastOrDefault()["modified"].Value<DateTime>();
                                 File.WriteAllText(exportFolder + "FileLastImported.txt", lastimport.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
                             }
 

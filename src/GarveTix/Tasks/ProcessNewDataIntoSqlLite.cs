@@ -13,7 +13,7 @@ using Tasks.Base;
 
 namespace GarveTix.Tasks
 {
-    public class ProcessNewDataIntoSqlLite : global::Tasks.Base.TaskBase
+    public class ProcessNewDataIntoSqlLite : TaskBase
     {
         #region Variables
         private readonly string integrationServer = System.Configuration.ConfigurationManager.AppSettings["IntegrationServer"];
@@ -73,12 +73,12 @@ namespace GarveTix.Tasks
                 else
                     File.AppendAllText(exportFolder + "SqlLiteLastImported.txt", startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                string params1 = $"/api/getdata?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}&featclass={WebUtility.UrlEncode(featClass)}&startdate={startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
-                string fullURL = integrationServer + params1;
+                string apiCall = $"/api/getdata?username={WebUtility.UrlEncode(username)}&password={WebUtility.UrlEncode(password)}&company={WebUtility.UrlEncode(company)}&featclass={WebUtility.UrlEncode(featClass)}&startdate={startDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
+                string apiAddress = integrationServer + apiCall;
 
                 Log.Info("Attempting to connect to: " + integrationServer + "/api/getdata");
 
-                WebRequest request = System.Net.WebRequest.Create(fullURL);
+                WebRequest request = System.Net.WebRequest.Create(apiAddress);
 
                 request.Method = "POST";
                 request.ContentLength = 0;
@@ -92,16 +92,16 @@ namespace GarveTix.Tasks
 
                     if (readStreamAsString != "")
                     {
-                        JObject o = (JObject)JsonConvert.DeserializeObject(readStreamAsString);
-                        string jsonData = o["jsonData"].ToString();
+                        JObject jsonResult = (JObject)JsonConvert.DeserializeObject(readStreamAsString);
+                        string jsonData = jsonResult["jsonData"].ToString();
 
                         if (jsonData != "")
                         {
                             Directory.CreateDirectory(exportFolder);
 
-                            JArray a = (JArray)JsonConvert.DeserializeObject(jsonData);
+                            JArray geoJsonObject = (JArray)JsonConvert.DeserializeObject(jsonData);
 
-                            foreach (JToken asset in a)
+                            foreach (JToken asset in geoJsonObject)
                             {
                                 Log.Info("Processing foid " + asset["foid"]?.ToString() + " into JFL");
                                 string guid = Guid.NewGuid().ToString().Substring(1, 6);
@@ -126,7 +126,7 @@ namespace GarveTix.Tasks
 
                                 newAsset = String.Format(newAsset, asset["featclass"], asset["foid"], asset["geom"], sItems.TrimEnd(','));
 
-                                if (asset == a.Last())
+                                if (asset == geoJsonObject.Last())
                                     File.AppendAllText(newJFLFile, newAsset);
                                 else
                                     File.AppendAllText(newJFLFile, newAsset + ",\r\n");
